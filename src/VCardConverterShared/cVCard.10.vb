@@ -1,0 +1,35 @@
+Option Compare Text
+
+Imports HookLibrary
+Imports ElnetoShared
+Imports Redemption
+
+Namespace VCardConverterShared
+    Partial Public Class CVCard
+
+#Region "PRIVATE FUNCTIONS"
+
+        ''' <summary>
+        ''' Both "=0D=0A" and a literal "\n" decode to CRLF.
+        ''' </summary>
+        Private Function DecodeQuotedEncoding(ByRef Str_Renamed As String) As String
+            DecodeQuotedEncoding = Replace(Replace(Str_Renamed, "=0D=0A", vbCrLf), "\n", vbCrLf)
+        End Function
+
+        Private Function EncodeQuotedEncoding(ByRef Str_Renamed As String) As String
+            ' CRLF is replaced before lone CR and LF, so a Windows line break becomes one "\n",
+            ' not two.
+            EncodeQuotedEncoding = Replace(Replace(Replace(Str_Renamed, vbCrLf, "\n"), vbCr, "\n"), vbLf, "\n")
+        End Function
+
+        Private Function EscapeCharacters(ByRef Str_Renamed As String) As String
+            EscapeCharacters = Replace(Replace(Str_Renamed, ";", "\;"), ",", "\,")
+        End Function
+
+        Private Function UnEscapeCharacters(ByRef Str_Renamed As String) As String
+            UnEscapeCharacters = Replace(Replace(Str_Renamed, "\;", ";"), "\,", ",")
+        End Function
+
+#End Region
+    End Class
+End Namespace
