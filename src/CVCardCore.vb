@@ -122,7 +122,7 @@ SendMessage:
             If enabled Then
                 oldHotKey = Nothing
                 strKeystroke = ""
-                strKeystroke = GetSetting(YSUtil_GetAppTitle(), m_section, "Keystroke", "F7")
+                strKeystroke = GetSetting(YSUtil_GetAppTitle(), m_section, "Keystroke", "F6")
                 oldHotKey = YSUtil_ConvertToHotkey(strKeystroke)
                 m_engine.YSAddHotkey(Me, oldHotKey)
             End If

@@ -40,7 +40,7 @@ Public MustInherit Class Fixture
     End Function
 
     Protected Function DocumentFiles(ByVal pattern As String) As String()
-        Return Directory.GetFiles(Documents, pattern).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
+        Return Directory.GetFiles(Documents, pattern).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal).ToArray()
     End Function
 
     Private Sub Clean()

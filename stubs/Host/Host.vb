@@ -157,7 +157,7 @@ Public Module Host
     End Function
 
     ''' <summary>A CVCard set up as CVCardConverter sets one up.</summary>
-    Private Function NewCVCard(ByVal engine As Engine) As CVCard
+    Public Function NewCVCard(ByVal engine As Engine) As CVCard
         Dim strings As Dictionary(Of String, String) = Nothing
         CYSUtil.YSUtil_LoadLanguageStrings(strings, engine.AddIn.RegistryName)
         Dim card As New CVCard
@@ -174,7 +174,7 @@ Public Module Host
             text = item.FileAs & ":"
             For Each field As PropertyInfo In GetType(Outlook.ContactItem).GetProperties()
                 Dim value As Object = field.GetValue(item)
-                If field.Name <> "FileAs" AndAlso field.Name <> "EntryID" AndAlso (TypeOf value Is String AndAlso value <> "" OrElse TypeOf value Is Date AndAlso value <> #1/1/4501#) Then
+                If field.Name <> "FileAs" AndAlso field.Name <> "EntryID" AndAlso (TypeOf value Is String AndAlso value <> "" OrElse TypeOf value Is Date AndAlso value <> #1/1/4501# OrElse TypeOf value Is Boolean AndAlso value) Then
                     text &= " " & field.Name & "=" & Replace(CStr(value), vbCrLf, " / ")
                 End If
             Next
