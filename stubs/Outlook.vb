@@ -333,22 +333,31 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        Public ReadOnly Property BusinessAddress As String
+        Public Property BusinessAddress As String
             Get
                 Return MakeAddress(BusinessAddressStreet, BusinessAddressCity, BusinessAddressState, BusinessAddressPostalCode, BusinessAddressCountry)
             End Get
+            Set(ByVal value As String)
+                KeepAddress(value, BusinessAddress)
+            End Set
         End Property
 
-        Public ReadOnly Property HomeAddress As String
+        Public Property HomeAddress As String
             Get
                 Return MakeAddress(HomeAddressStreet, HomeAddressCity, HomeAddressState, HomeAddressPostalCode, HomeAddressCountry)
             End Get
+            Set(ByVal value As String)
+                KeepAddress(value, HomeAddress)
+            End Set
         End Property
 
-        Public ReadOnly Property OtherAddress As String
+        Public Property OtherAddress As String
             Get
                 Return MakeAddress(OtherAddressStreet, OtherAddressCity, OtherAddressState, OtherAddressPostalCode, OtherAddressCountry)
             End Get
+            Set(ByVal value As String)
+                KeepAddress(value, OtherAddress)
+            End Set
         End Property
 
         Public ReadOnly Property HasPicture As Boolean
@@ -379,6 +388,11 @@ Namespace Microsoft.Office.Interop.Outlook
         Private Shared Function JoinParts(ByVal separator As String, ByVal ParamArray parts() As String) As String
             Return String.Join(separator, parts.Where(Function(part) part <> ""))
         End Function
+
+        ''' <summary>Outlook parses a new address into its parts; the project only writes back, as a ByRef argument, the one it read.</summary>
+        Private Shared Sub KeepAddress(ByVal value As String, ByVal current As String)
+            If value <> current Then Throw New NotSupportedException("The stand-in does not parse a new address into its parts.")
+        End Sub
 
         ''' <summary>The street; the city, state and postal code; the country, on lines.</summary>
         Private Shared Function MakeAddress(ByVal street As String, ByVal city As String, ByVal state As String, ByVal postalCode As String, ByVal country As String) As String

@@ -10,14 +10,14 @@ Imports System.Windows.Forms
 Public Class Dialogs
     Implements IDisposable
 
-    Public ReadOnly Seen As New List(Of String)
+    Private ReadOnly m_seen As New List(Of String)
     Private ReadOnly m_folderButton As String
     Private ReadOnly m_messageButton As String
     Private ReadOnly m_answered As New HashSet(Of Form)
     Private ReadOnly m_watcher As Thread
     Private m_stopping As Boolean
 
-    Public Sub New(Optional ByVal folderButton As String = "OK", Optional ByVal messageButton As String = "OK")
+    Public Sub New(ByVal folderButton As String, ByVal messageButton As String)
         m_folderButton = folderButton
         m_messageButton = messageButton
         m_watcher = New Thread(AddressOf Watch) With {.IsBackground = True}
@@ -26,7 +26,7 @@ Public Class Dialogs
 
     Private Sub Watch()
         Do Until m_stopping
-            Thread.Sleep(150)
+            Thread.Sleep(100)
             Dim forms() As Form
             Try
                 forms = Application.OpenForms.Cast(Of Form)().ToArray()
@@ -36,12 +36,13 @@ Public Class Dialogs
             For Each dialog As Form In forms
                 If m_answered.Contains(dialog) OrElse Not dialog.Visible Then Continue For
                 Dim isFolder As Boolean = dialog.Text = "Browse For Folder"
-                If Click(If(isFolder, m_folderButton, m_messageButton)) Then
-                    m_answered.Add(dialog)
-                    SyncLock Seen
-                        Seen.Add(dialog.Text & ": " & If(isFolder, "", MessageText(dialog)))
-                    End SyncLock
-                End If
+                Dim button As String = Xdotool("search --onlyvisible --name ^" & If(isFolder, m_folderButton, m_messageButton) & "$").Split(CChar(vbLf))(0)
+                If button = "" Then Continue For
+                m_answered.Add(dialog)
+                SyncLock m_seen
+                    m_seen.Add(dialog.Text & ": " & If(isFolder, "", MessageText(dialog)))
+                End SyncLock
+                Xdotool("mousemove --window " & button & " 5 5 click 1")
             Next
         Loop
     End Sub
@@ -52,26 +53,19 @@ Public Class Dialogs
         Return If(field Is Nothing, "", CStr(field.GetValue(dialog)))
     End Function
 
-    Private Shared Function Click(ByVal button As String) As Boolean
-        Dim windows As String = Xdotool("search --onlyvisible --name ^" & button & "$").Trim()
-        If windows = "" Then Return False
-        Xdotool("mousemove --window " & windows.Split(CChar(vbLf))(0) & " 5 5 click 1")
-        Return True
-    End Function
-
     Private Shared Function Xdotool(ByVal arguments As String) As String
         Dim start As New ProcessStartInfo("xdotool", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Using run As Process = Process.Start(start)
             Dim output As String = run.StandardOutput.ReadToEnd()
             run.WaitForExit()
-            Return output
+            Return output.Trim()
         End Using
     End Function
 
     ''' <summary>What the dialogs said, one a line.</summary>
     Public Overrides Function ToString() As String
-        SyncLock Seen
-            Return String.Join(vbLf, Seen)
+        SyncLock m_seen
+            Return String.Join(vbLf, m_seen)
         End SyncLock
     End Function
 

@@ -28,11 +28,41 @@ Public MustInherit Class Fixture
 
     ''' <summary>Runs a host command, answering its dialogs; returns what the host and the dialogs said.</summary>
     Protected Function Run(ByVal command As String, Optional ByVal folderButton As String = "OK", Optional ByVal messageButton As String = "OK") As String
+        Dim said As String = ""
+        Dim shown As String = Answer(Sub() said = Host.Run(Engine, command), folderButton, messageButton)
+        Return said & vbLf & shown
+    End Function
+
+    ''' <summary>Runs the action, answering its dialogs; returns what the dialogs said.</summary>
+    Protected Function Answer(ByVal action As Action, Optional ByVal folderButton As String = "OK", Optional ByVal messageButton As String = "OK") As String
         Using dialogs As New Dialogs(folderButton, messageButton)
-            Dim said As String = Host.Run(Engine, command)
-            Threading.Thread.Sleep(300)
-            Return said & vbLf & dialogs.ToString()
+            action()
+            Return dialogs.ToString()
         End Using
+    End Function
+
+    ''' <summary>Writes the text to a file and imports it with the host's import-vcf or import-csv.</summary>
+    Protected Function Import(ByVal text As String, Optional ByVal kind As String = "vcf") As String
+        Dim file As String = DataFolder & "import." & kind
+        IO.File.WriteAllText(file, text)
+        Return Run("import-" & kind & " " & file)
+    End Function
+
+    Protected Function Contact(ByVal index As Integer) As Outlook.ContactItem
+        Return Contacts.Items(index)
+    End Function
+
+    ''' <summary>Uses the trial up, as uses of the module would.</summary>
+    Protected Sub UseUpTheTrial()
+        Dim trial As New ElnetoRegistration.CActivation("VCardConverter", 29)
+        Do While trial.IsTrialCountDone("VCard Converter", "VCardConverter", 29) > 0
+            trial.IncrementTrialCount("VCard Converter", "VCardConverter", 29)
+        Loop
+    End Sub
+
+    ''' <summary>A vCard 3.0 of these lines.</summary>
+    Protected Shared Function Card(ByVal ParamArray lines() As String) As String
+        Return "BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf & String.Join(vbCrLf, lines) & vbCrLf & "END:VCARD" & vbCrLf
     End Function
 
     Protected Function Setting(ByVal key As String, Optional ByVal section As String = "VCardConverter") As String

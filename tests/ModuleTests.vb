@@ -1,4 +1,3 @@
-Imports ElnetoRegistration
 Imports Microsoft.Office.Interop
 Imports VCardConverter
 
@@ -76,10 +75,7 @@ Public Class ModuleTests
     <Fact>
     Public Sub AUsedUpTrialExportsNothing()
         AddTwoContactsAndAMail()
-        Dim trial As New CActivation("VCardConverter", 29)
-        Do While trial.IsTrialCountDone("VCard Converter", "VCardConverter", 29) > 0
-            trial.IncrementTrialCount("VCard Converter", "VCardConverter", 29)
-        Loop
+        UseUpTheTrial()
         Assert.EndsWith("Browse For Folder: ", Run("click"))
         Assert.Empty(DocumentFiles("*.vcf"))
     End Sub

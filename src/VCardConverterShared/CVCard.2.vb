@@ -277,7 +277,7 @@ Err_Renamed:
 
                 'concat last line to noteStr
                 If noteStr <> "" Then
-                    uppercaseLine = noteStr
+                    uppercaseLine = noteStr & uppercaseLine
                 End If
 
                 ImportNote(uppercaseLine, oContact)

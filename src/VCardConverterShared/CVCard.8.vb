@@ -299,7 +299,7 @@ Partial Public Class CVCard
 		Dim utfEncoding As System.Text.Encoding = System.Text.Encoding.Default
 
 		If My.Computer.FileSystem.FileExists(fullPathName) Then
-			objStrW = New System.IO.StreamWriter(fullPathName, True, utfEncoding)
+			objStrW = New System.IO.StreamWriter(fullPathName, False, utfEncoding)
 		Else
 			objStrW = New System.IO.StreamWriter(fullPathName, False, utfEncoding)
 		End If
@@ -308,7 +308,7 @@ Partial Public Class CVCard
 		objStrW.Close()
 
 		Return True
-		' On failure a warning is shown and False is returned. Existing files are appended to.
+		' On failure a warning is shown and False is returned. An existing file (OverwriteWanted) is replaced.
 		err_handler:
 		CYSUtil.YSUtil_MsgBox("Warning: Could not write to file '" & fullPathName & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "VCardConverter.WriteToVCFFile")
 		Err.Clear()
