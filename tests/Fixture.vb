@@ -43,7 +43,9 @@ Public MustInherit Class Fixture
 
     ''' <summary>Writes the text to a file and imports it with the host's import-vcf or import-csv.</summary>
     Protected Function Import(ByVal text As String, Optional ByVal kind As String = "vcf") As String
-        Dim file As String = DataFolder & "import." & kind
+        Static importCount As Integer
+        importCount += 1
+        Dim file As String = DataFolder & "import" & importCount & "." & kind
         IO.File.WriteAllText(file, text)
         Return Run("import-" & kind & " " & file)
     End Function

@@ -394,18 +394,18 @@ Err_Renamed:
                         existingContact = Nothing
 
                         iThisLine = 14
-                        WriteToLog("ImportCSVToOutlookContacts", "Overwrite Contact Imported Success: First Name" & IIf(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
-                                  ", Middle Name: " & IIf(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
-                                  ", Last Name = " & IIf(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
+                        WriteToLog("ImportCSVToOutlookContacts", "Overwrite Contact Imported Success: First Name" & If(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
+                                  ", Middle Name: " & If(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
+                                  ", Last Name = " & If(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
                     Else
                         iThisLine = 16
                         ' Test To perform Create new contact item
                         sCntct.Save()
                         m_newContacts += 1
                         iThisLine = 18
-                        WriteToLog("ImportCSVToOutlookContacts", "New Contact Imported Success: First Name" & IIf(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
-                          ", Middle Name: " & IIf(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
-                          ", Last Name = " & IIf(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
+                        WriteToLog("ImportCSVToOutlookContacts", "New Contact Imported Success: First Name" & If(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
+                          ", Middle Name: " & If(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
+                          ", Last Name = " & If(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
                     End If
                 Else
                     iThisLine = 20
@@ -413,9 +413,9 @@ Err_Renamed:
                     sCntct.Save()
                     m_newContacts += 1
                     iThisLine = 22
-                    WriteToLog("ImportCSVToOutlookContacts", "New Contact Imported Success: First Name: " & IIf(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
-                           ", Middle Name: " & IIf(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
-                           ", Last Name: " & IIf(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
+                    WriteToLog("ImportCSVToOutlookContacts", "New Contact Imported Success: First Name: " & If(dtContacts.Columns.Contains("First Name"), dtContacts.Rows(contactno)("First Name"), "First Name columns not found") &
+                           ", Middle Name: " & If(dtContacts.Columns.Contains("Middle Name"), dtContacts.Rows(contactno)("Middle Name"), "Middle Name columns not found") &
+                           ", Last Name: " & If(dtContacts.Columns.Contains("Last Name"), dtContacts.Rows(contactno)("Last Name"), "Last Name columns not found"))
 
                 End If
             End If

@@ -414,23 +414,24 @@ ErrHandler:
 
 			lLastLineNumber = 8
 			' In the data branch, parser state and sField carry over from line to line, so a
-			' quoted value or a row can continue on the next line. The line break itself is lost
-			' because ReadLine drops it.
+			' quoted value or a row can continue on the next line. The line break that ReadLine
+			' drops is put back inside a quoted value.
 			While sr.EndOfStream = False
 				textLine = sr.ReadLine()
-				' The array is one slot longer than the line and Read fills only textLine.Length
-				' chars, so the last slot stays Chr(0) and the loops walk it like any other char.
-				Dim oChars(textLine.Length) As Char
+				' The array holds the line's chars, one slot each (the bound is Length - 1).
+				Dim oChars(textLine.Length - 1) As Char
 
 				lLastLineNumber = 10
 				With New StringReader(textLine)
-					.Read(oChars, 0, oChars.Length - 1)
+					.Read(oChars, 0, oChars.Length)
 				End With
 
 				lLastLineNumber = 12
 				' bIsFirstLine is False only while the header line is read. Once columns exist it
 				' turns True, and every later line is read as data.
 				If bIsFirstLine Then
+					' A quoted value left open at the end of the last line goes on here, after its line break.
+					If bIsValueQuoted Then sField = sField & vbCrLf
 					If Not oChars Is Nothing AndAlso oChars.Length > 0 Then
 						For oCharIndex As Int32 = 0 To oChars.Length - 1
 							If bIsFirstChar Then
