@@ -171,13 +171,13 @@ Public Class VCardTests
     End Sub
 
     <Fact>
-    Public Sub APhotoIsImportedAndExportedAgain()
+    Public Sub APhotoIsImportedWhereverItStandsAndExportedAgain()
         Dim picture As New Drawing.Bitmap(4, 4)
         Dim stream As New MemoryStream
         picture.Save(stream, Drawing.Imaging.ImageFormat.Png)
         Dim data As String = Convert.ToBase64String(stream.ToArray())
-        Import(Card("N:Smith;Ann", "PHOTO;ENCODING=b;TYPE=PNG:" & data.Substring(0, 20), " " & data.Substring(20), "TITLE:Chief"))
-        Assert.True(Contact(1).HasPicture)
+        Import(Card("N:Smith;Ann", "PHOTO;ENCODING=b;TYPE=PNG:" & data.Substring(0, 20), " " & data.Substring(20), "TITLE:Chief") & Card("N:Jones;Bob", "PHOTO;ENCODING=BASE64:", data))
+        Assert.Equal({True, True}, {Contact(1).HasPicture, Contact(2).HasPicture})
         Assert.Equal("Chief", Contact(1).JobTitle)
         ExportVCard(Contact(1))
         Dim exported() As String = File.ReadAllLines(Path.Combine(Documents, "Smith, Ann.vcf"))

@@ -197,7 +197,7 @@ Err_Renamed:
         ' END:VCARD is reached.
         Dim oContact As Outlook.ContactItem = olImportFolder.Items.Add(Outlook.OlItemType.olContactItem)
 
-        While myFile.EndOfStream = False
+        While myFile.EndOfStream = False Or m_lookAheadLine <> ""
             'peek at next line to see if it is a wrapped line.
 
             If m_lookAheadLine <> "" Then
