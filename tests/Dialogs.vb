@@ -13,7 +13,7 @@ Public Class Dialogs
     Private ReadOnly m_seen As New List(Of String)
     Private ReadOnly m_folderButton As String
     Private ReadOnly m_messageButton As String
-    Private ReadOnly m_answered As New HashSet(Of Form)
+    Private ReadOnly m_answered As New Dictionary(Of Form, Date)
     Private ReadOnly m_watcher As Thread
     Private m_stopping As Boolean
 
@@ -34,14 +34,17 @@ Public Class Dialogs
                 Continue Do
             End Try
             For Each dialog As Form In forms
-                If m_answered.Contains(dialog) OrElse Not dialog.Visible Then Continue For
+                ' A dialog still open a second after its click is clicked again, as a person would.
+                If Not dialog.Visible OrElse m_answered.ContainsKey(dialog) AndAlso Date.Now < m_answered(dialog).AddSeconds(1) Then Continue For
                 Dim isFolder As Boolean = dialog.Text = "Browse For Folder"
                 Dim button As String = Xdotool("search --onlyvisible --name ^" & If(isFolder, m_folderButton, m_messageButton) & "$").Split(CChar(vbLf))(0)
                 If button = "" Then Continue For
-                m_answered.Add(dialog)
-                SyncLock m_seen
-                    m_seen.Add(dialog.Text & ": " & If(isFolder, "", MessageText(dialog)))
-                End SyncLock
+                If Not m_answered.ContainsKey(dialog) Then
+                    SyncLock m_seen
+                        m_seen.Add(dialog.Text & ": " & If(isFolder, "", MessageText(dialog)))
+                    End SyncLock
+                End If
+                m_answered(dialog) = Date.Now
                 Xdotool("mousemove --window " & button & " 5 5 click 1")
             Next
         Loop
