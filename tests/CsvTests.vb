@@ -9,9 +9,7 @@ Public Class CsvTests
 
     <Fact>
     Public Sub ExportToCSVWritesTheHeaderAndAQuotedRowPerContact()
-        Run(Ann)
-        Run("add FirstName=Bob LastName=Jones")
-        Contacts.Items.Add(Outlook.OlItemType.olMailItem).Save()
+        AddContactsAndAMail(Ann, "add FirstName=Bob LastName=Jones")
         Assert.EndsWith("VCard Converter: Contacts exported:2contact(s) written.", Run("export-csv " & Documents))
         Dim lines() As String = File.ReadAllLines(Path.Combine(Documents, "Contacts.csv"))
         Assert.Equal(3, lines.Length)

@@ -50,6 +50,14 @@ Public MustInherit Class Fixture
         Return Run("import-" & kind & " " & file)
     End Function
 
+    ''' <summary>Adds contacts with the host's add command, then a mail: an item that is no contact.</summary>
+    Protected Sub AddContactsAndAMail(ByVal ParamArray addCommands() As String)
+        For Each command As String In addCommands
+            Run(command)
+        Next
+        Contacts.Items.Add(Outlook.OlItemType.olMailItem).Save()
+    End Sub
+
     Protected Function Contact(ByVal index As Integer) As Outlook.ContactItem
         Return Contacts.Items(index)
     End Function

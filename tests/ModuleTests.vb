@@ -9,9 +9,7 @@ Public Class ModuleTests
     Private Const NothingSelected As String = "VCard Converter: Please select one or more contacts first."
 
     Private Sub AddTwoContactsAndAMail()
-        Run("add FirstName=Ann LastName=Smith Email1Address=ann@example.org")
-        Run("add FirstName=Bob LastName=Jones")
-        Contacts.Items.Add(Outlook.OlItemType.olMailItem).Save()
+        AddContactsAndAMail("add FirstName=Ann LastName=Smith Email1Address=ann@example.org", "add FirstName=Bob LastName=Jones")
         Run("select 1 2 3")
     End Sub
 

@@ -82,9 +82,7 @@ Public Class VCardTests
 
     <Fact>
     Public Sub ExportVCardsWritesTheFolderToContactsVcf()
-        Run(Ann)
-        Run("add FirstName=Bob LastName=Jones")
-        Contacts.Items.Add(Outlook.OlItemType.olMailItem).Save()
+        AddContactsAndAMail(Ann, "add FirstName=Bob LastName=Jones")
         Assert.EndsWith("VCard Converter: Contacts exported:2contact(s) written.", Run("export-vcf " & Documents))
         Run("export-vcf " & Documents)
         Assert.Equal({"Contacts.vcf"}, DocumentFiles("*.vcf"))
