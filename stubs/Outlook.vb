@@ -51,22 +51,27 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
     End Class
 
-    Public Class Explorers
-        Private ReadOnly m_explorers As New List(Of Explorer)
+    ''' <summary>What Outlook's collections have: Count and a 1-based Item.</summary>
+    Public MustInherit Class OutlookCollection(Of T)
+        Friend ReadOnly m_list As New List(Of T)
 
         Public Function Count() As Integer
-            Return m_explorers.Count
+            Return m_list.Count
         End Function
 
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Explorer
+        Default Public ReadOnly Property Item(ByVal index As Integer) As T
             Get
-                Return m_explorers(index - 1)
+                Return m_list(index - 1)
             End Get
         End Property
+    End Class
+
+    Public Class Explorers
+        Inherits OutlookCollection(Of Explorer)
 
         Public Function Add(ByVal folder As MAPIFolder) As Explorer
-            m_explorers.Add(New Explorer With {.CurrentFolder = folder})
-            Return m_explorers(m_explorers.Count - 1)
+            m_list.Add(New Explorer With {.CurrentFolder = folder})
+            Return Item(Count())
         End Function
     End Class
 
@@ -75,24 +80,16 @@ Namespace Microsoft.Office.Interop.Outlook
         Public ReadOnly Property Selection As New Selection
 
         Public Sub ClearSelection()
-            Selection.m_items.Clear()
+            Selection.m_list.Clear()
         End Sub
 
         Public Sub AddToSelection(ByVal item As Object)
-            Selection.m_items.Add(item)
+            Selection.m_list.Add(item)
         End Sub
     End Class
 
     Public Class Selection
-        Friend ReadOnly m_items As New List(Of Object)
-
-        Public Function Count() As Integer
-            Return m_items.Count
-        End Function
-
-        Public Function Item(ByVal index As Integer) As Object
-            Return m_items(index - 1)
-        End Function
+        Inherits OutlookCollection(Of Object)
     End Class
 
     Public Class Inspector
@@ -109,22 +106,12 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Items
+        Inherits OutlookCollection(Of Object)
         Private ReadOnly m_folder As MAPIFolder
-        Private ReadOnly m_items As New List(Of Object)
 
         Friend Sub New(ByVal folder As MAPIFolder)
             m_folder = folder
         End Sub
-
-        Public Function Count() As Integer
-            Return m_items.Count
-        End Function
-
-        Default Public ReadOnly Property Item(ByVal index As Integer) As Object
-            Get
-                Return m_items(index - 1)
-            End Get
-        End Property
 
         ''' <summary>A new item belongs to the folder but is in it only once it is saved.</summary>
         Public Function Add(ByVal type As OlItemType) As Object
@@ -133,7 +120,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
 
         Friend Sub Put(ByVal item As Object)
-            m_items.Add(item)
+            m_list.Add(item)
         End Sub
     End Class
 
@@ -164,11 +151,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Friend ReadOnly m_attachments As New List(Of Attachment)
-
-        Public Function Item(ByVal index As Integer) As Attachment
-            Return m_attachments(index - 1)
-        End Function
+        Inherits OutlookCollection(Of Attachment)
     End Class
 
     Public Class Attachment
@@ -381,7 +364,7 @@ Namespace Microsoft.Office.Interop.Outlook
                 Next
             End If
             Dim mail As New MailItem(Nothing)
-            mail.Attachments.m_attachments.Add(New Attachment(card & "END:VCARD" & vbCrLf))
+            mail.Attachments.m_list.Add(New Attachment(card & "END:VCARD" & vbCrLf))
             Return mail
         End Function
 
