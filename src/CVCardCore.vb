@@ -165,9 +165,9 @@ ExplorerOpen:
             Dim oldHotKey As HookLibrary.KeyStroke = YSUtil_ConvertToHotkey(strKeystroke)
             m_engine.YSAddHotkey(Me, oldHotKey)
         End If
-        ' The button is added here without reading EnableButton. Only RefreshButton consults
-        ' that setting.
-        m_engine.YSAddButtonExplorer(Me, 1, 1084, m_strButtonTitle, True, explorer)
+        ' As in RefreshButton, a missing EnableButton setting defaults to "1", which shows the button.
+        enabled = CInt(GetSetting(YSUtil_GetAppTitle(), m_section, "EnableButton", "1"))
+        If enabled Then m_engine.YSAddButtonExplorer(Me, 1, 1084, m_strButtonTitle, True, explorer)
         Exit Function
 Catch_Renamed:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "VCardConverter.YSExplorerOpen")
