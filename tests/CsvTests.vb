@@ -59,15 +59,19 @@ Public Class CsvTests
     End Sub
 
     <Fact>
-    Public Sub TheReaderTakesEmptyValuesATrailingCommaAShortRowAndAValueAcrossLines()
+    Public Sub TheReaderTakesEmptyUnquotedAndDoubledQuoteValuesShortRowsAndAValueAcrossLines()
         Import("First Name,Last Name,Notes,Web Page" & vbCrLf &
                """Ann"",""Smith"",""Line one" & vbCrLf & "Line two"",""http://example.org""" & vbCrLf &
                """Bob"",,""Note"",," & vbCrLf &
-               """Cy"",""Short""" & vbCrLf, "csv")
-        Assert.Equal(3, Contacts.Items.Count)
+               """Cy"",""Short""" & vbCrLf &
+               "Dan,Plain,," & vbCrLf &
+               "Eve,Quote,""Say """"hi"""""",""x """"y""""""" & vbCrLf, "csv")
+        Assert.Equal(5, Contacts.Items.Count)
         Assert.Equal({"Ann", "Smith", "Line one" & vbCrLf & "Line two", "http://example.org"}, {Contact(1).FirstName, Contact(1).LastName, Contact(1).Body, Contact(1).WebPage})
         Assert.Equal({"Bob", "", "Note", ""}, {Contact(2).FirstName, Contact(2).LastName, Contact(2).Body, Contact(2).WebPage})
         Assert.Equal({"Cy", "Short"}, {Contact(3).FirstName, Contact(3).LastName})
+        Assert.Equal({"Dan", "Plain", ""}, {Contact(4).FirstName, Contact(4).LastName, Contact(4).Body})
+        Assert.Equal({"Eve", "Quote", "Say ""hi""", "x ""y"""}, {Contact(5).FirstName, Contact(5).LastName, Contact(5).Body, Contact(5).WebPage})
     End Sub
 
     <Fact>

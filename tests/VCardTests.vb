@@ -25,6 +25,7 @@ Public Class VCardTests
         Dim text As String = File.ReadAllText(Path.Combine(Documents, "Smith, Ann.vcf"))
         Assert.Contains("VERSION:3.0" & vbCrLf & "N:Smith;Ann;;;" & vbCrLf & "FN:Ann Smith" & vbCrLf & "ORG:Acme;" & vbCrLf, text)
         Assert.Contains("BDAY:19850307" & vbCrLf, text)
+        Assert.Contains("CLASS:PUBLIC" & vbCrLf, text)
     End Sub
 
     <Fact>
@@ -116,7 +117,7 @@ Public Class VCardTests
     End Sub
 
     <Fact>
-    Public Sub ACardMatchesByNamesWhenItHasACompanyElseByFileAs()
+    Public Sub ACardMatchesByItsNamesAndCompanyOrByFileAs()
         Import(Card("N:Smith;Ann", "ORG:Acme") & Card("N:Jones;Bob"))
         Assert.StartsWith("new: 1, updated: 1", Import(Card("N:Smith;Ann", "ORG:Other") & Card("N:Smith;Bob")))
         Assert.Equal({"Other", "Smith, Bob"}, {Contact(1).CompanyName, Contact(3).FileAs})
@@ -134,22 +135,25 @@ Public Class VCardTests
 
     <Fact>
     Public Sub TelephoneLinesGoToTheFieldOfTheirLocationAndType()
-        Import(Card("TEL;TYPE=WORK;VOICE:1", "TEL;WORK;VOICE:2", "TEL;TYPE=WORK;FAX:3", "TEL;TYPE=HOME;FAX:4", "item1.TEL;TYPE=CELL:5",
-                    "TEL;CAR:6", "TEL;ISDN:7", "TEL;PREF:8", "TEL;PAGER:9", "TEL;VOICE;TYPE=HOME:10", "TEL;VOICE:12", "TEL;HOME:13", "TEL;BBS:14"))
+        Dim said As String = Import(Card("TEL;TYPE=WORK;VOICE:1", "TEL;WORK;VOICE:2", "TEL;TYPE=WORK;FAX:3", "TEL;TYPE=HOME;FAX:4", "item1.TEL;TYPE=CELL:5",
+                    "TEL;TYPE=CAR,VOICE:6", "TEL;ISDN:7", "TEL;PREF:8", "TEL;PAGER:9", "TEL;VOICE;TYPE=HOME:10", "TEL;VOICE:12", "TEL;HOME:13", "TEL;BBS:14"))
         Dim fields() As String = {"BusinessTelephoneNumber", "Business2TelephoneNumber", "BusinessFaxNumber", "HomeFaxNumber", "MobileTelephoneNumber",
                                   "CarTelephoneNumber", "ISDNNumber", "PrimaryTelephoneNumber", "PagerNumber", "HomeTelephoneNumber", "OtherTelephoneNumber"}
         Assert.Equal({"1", "2", "3", "4", "5", "6", "7", "8", "9", "13", "12"}, fields.Select(Function(f) CStr(CallByName(Contact(1), f, CallType.Get))))
+        Assert.DoesNotContain("Error", said)
     End Sub
 
     <Fact>
     Public Sub AddressLinesGoToTheAddressOfTheirType()
         Import(Card("ADR;TYPE=WORK:;;1 Main St;Springfield;IL;62701;USA", "ADR;HOME;ENCODING=QUOTED-PRINTABLE:;;2 Home Rd\nFlat 3;Shelbyville",
-                    "ADR;TYPE=POSTAL:PO 5;;3 Post Ln;Capital;IL;62000;USA") & Card("ADR;TYPE=PARCEL:;;4 Parcel Way", "ADR:;;5 Plain St;Town"))
+                    "ADR;POSTAL;PREF:PO 5;;3 Post Ln;Capital;IL;62000;USA") & Card("ADR;TYPE=PARCEL:;;4 Parcel Way", "ADR:;;5 Plain St;Town") &
+               Card("ADR;ENCODING=QUOTED-PRINTABLE:;;6 Coded St;Codeville"))
         Dim first As Outlook.ContactItem = Contact(1)
         Assert.Equal({"1 Main St", "Springfield", "IL", "62701", "USA"}, {first.BusinessAddressStreet, first.BusinessAddressCity, first.BusinessAddressState, first.BusinessAddressPostalCode, first.BusinessAddressCountry})
         Assert.Equal({"2 Home Rd" & vbCrLf & "Flat 3", "Shelbyville", ""}, {first.HomeAddressStreet, first.HomeAddressCity, first.HomeAddressState})
         Assert.Equal({"PO 5", "3 Post Ln", "Capital"}, {first.MailingAddressPostOfficeBox, first.MailingAddressStreet, first.MailingAddressCity})
         Assert.Equal({"5 Plain St", "Town"}, {Contact(2).BusinessAddressStreet, Contact(2).BusinessAddressCity})
+        Assert.Equal({"6 Coded St", "Codeville"}, {Contact(3).BusinessAddressStreet, Contact(3).BusinessAddressCity})
     End Sub
 
     <Fact>
@@ -204,6 +208,7 @@ Public Class VCardTests
         Dim fields() As String = {"FirstName", "LastName", "MiddleName", "Title", "Suffix", "FullName", "FileAs", "NickName", "Spouse", "CompanyName", "JobTitle", "Profession",
             "BusinessTelephoneNumber", "Business2TelephoneNumber", "HomeTelephoneNumber", "MobileTelephoneNumber", "BusinessFaxNumber", "PagerNumber", "OtherTelephoneNumber",
             "Email1Address", "Email2Address", "Email3Address", "BusinessAddress", "HomeAddress", "Body", "Birthday", "Anniversary", "WebPage", "Categories"}
+        Contact(1).Body = "Saved in C:\notes" & vbCrLf & "Line two"
         Dim original = fields.Select(Function(f) CallByName(Contact(1), f, CallType.Get)).ToArray()
         Run("export-vcf " & Documents)
         Run("setting VCardConverter OlderVersionWanted 1")

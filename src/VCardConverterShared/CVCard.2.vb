@@ -115,6 +115,7 @@ Partial Public Class CVCard
             ' These overwrite the running card count with the new and updated totals.
             progressLabel.Text = m_newContacts
             progressLabel2.Text = m_updatedExistingContacts
+            ImportVCardFromFile = True
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "VCardConverter.ImportVCardFromFile")
             Exit Function
@@ -272,7 +273,8 @@ Err_Renamed:
                     noteStr = noteStr & uppercaseLine
                     'CHop off the last character
                     noteStr = noteStr.Substring(0, noteStr.Length - 1)
-                    uppercaseLine = myFile.ReadLine()
+                    ' At the end of the file there is no further line to add.
+                    uppercaseLine = If(myFile.ReadLine(), "")
                 End While
 
                 'concat last line to noteStr

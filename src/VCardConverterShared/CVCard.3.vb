@@ -48,14 +48,17 @@ Partial Public Class CVCard
             End If
             strData = Mid(strLine, nI + 1)
             If bENCODING = True Then
-                nColon = InStr(1, strType, ";")
-                ' With an encoding parameter, the types end at the first ";":
-                ' "TYPE=HOME;ENCODING=QUOTED-PRINTABLE" gives "HOME".
+                nColon = InStr(1, strType & ";", ";")
+                ' With an encoding parameter, the types end at the first ";", or with the
+                ' parameters: "TYPE=HOME;ENCODING=QUOTED-PRINTABLE" gives "HOME".
                 strNewType = Replace(Left(UCase(strType), nColon - 1), "TYPE=", "")
                 varType = Split(strNewType, ",")
             Else
-                varType = Split(Replace(strType, "TYPE=", ""), ",")
+                ' Types are split on "," and, as version 2.1 lists them, on ";".
+                varType = Split(Replace(Replace(strType, "TYPE=", ""), ";", ","), ",")
             End If
+            ' Set when a type of its own names the address, so that the others add nothing.
+            Dim bNamedType As Boolean = Array.Exists(varType, Function(t) t = "WORK" Or t = "HOME" Or t = "POSTAL")
 
             ' Fields follow the vCard ADR order: 0 post office box, 1 extended address, 2 street,
             ' 3 city, 4 state, 5 postal code, 6 country. Index 1 is not read. Each index is
@@ -114,9 +117,11 @@ Partial Public Class CVCard
                             If UBound(varData) >= 0 Then .MailingAddressPostOfficeBox = varData(0)
                         End With
                     ' INTL sets nothing. Unknown types, such as PARCEL or an empty type, are
-                    ' treated as business.
+                    ' treated as business, unless the line also names WORK, HOME or POSTAL, as
+                    ' in "HOME;PREF".
                     Case "INTL"
                     Case Else
+                        If bNamedType Then Exit Select
                         With oContact
                             If UBound(varData) >= 2 Then
                                 '=========================================================
@@ -320,16 +325,20 @@ HandleError:
             ' Get the data for the picture.
             strPicData = strPicData.Replace(" ", "")
             imgBuffer = Convert.FromBase64String(strPicData)
-            ' The stream is not closed, because a Bitmap made by FromStream needs its stream for
-            ' as long as the image lives.
+            ' The stream is closed only after the image is saved, because a Bitmap made by
+            ' FromStream needs its stream for as long as the image lives. FromStream reads from
+            ' the stream's position, so it goes back to the start after the write.
             s = New MemoryStream
             s.Write(imgBuffer, 0, imgBuffer.Length)
+            s.Position = 0
             img = Bitmap.FromStream(s)
             ' Create temp file path.
             strTemp = My.Computer.FileSystem.GetTempFileName
             strFileName = strTemp.Replace(".tmp", ".jpg")
             ' Write the picture to the temp file.
             img.Save(strFileName)
+            img.Dispose()
+            s.Dispose()
             ' Add the picture to Contact.
             oContact.AddPicture(strFileName)
             ' Delete the temp files that were created.
@@ -489,7 +498,7 @@ HandleError:
         Dim ptr As Int32 = 0
         Dim ary As New System.Collections.Generic.List(Of Byte)
         ' Each "=" starts a two-digit hex byte and consumes three characters. Any other character
-        ' is added as its own byte. A trailing "=" with fewer than two characters after it makes
+        ' is added as its UTF-8 bytes. A trailing "=" with fewer than two characters after it makes
         ' Substring throw, and neither this function nor ImportNote catches it.
         While (ptr < s.Length)
             Dim c As Char = s(ptr)
@@ -498,7 +507,7 @@ HandleError:
                 ary.Add(Byte.Parse(hex, System.Globalization.NumberStyles.HexNumber))
                 ptr += 3
             Else
-                ary.Add(Asc(c))
+                ary.AddRange(System.Text.Encoding.UTF8.GetBytes(c.ToString()))
                 ptr += 1
             End If
         End While

@@ -131,8 +131,8 @@ HandleErr:
             WriteToLog("ImportTEL", "telType: " & type)
 
             locationArray = Split(value, ",")
-            ' Each comma-separated location is paired with the type at the same index. An index
-            ' that typeArray does not have raises an error that ends in HandleErr.
+            ' Each comma-separated location is paired with the type at the same index. A VOICE
+            ' with no type at its index, as in "WORK,VOICE", only qualifies the other locations.
             typeArray = Split(type, ",")
             arrayMax = UBound(locationArray)
 
@@ -233,7 +233,7 @@ HandleErr:
                                             ' in this order and by substring, so the first match
                                             ' wins, and anything unmatched becomes
                                             ' OtherTelephoneNumber.
-                                            If curType = "VOICE" Then 'live/hotmail
+                                            If curType = "VOICE" And curLoop <= UBound(typeArray) Then 'live/hotmail
                                                 WriteToLog("ImportTEL", "VOICE:" & UCase(typeArray(curLoop)) & "::" & processThis)
 
                                                 If InStr(1, UCase(firstPart), "VOICE") > 0 Then

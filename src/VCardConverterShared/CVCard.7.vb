@@ -32,9 +32,10 @@ ErrorHandler:
 
         Dim myCertClass As String
 
-        ' The test reads Class, but the value written comes from Sensitivity.
+        ' The test reads Class, but the value written comes from Sensitivity: normal is PUBLIC,
+        ' personal and private are PRIVATE, confidential is CONFIDENTIAL.
         If Len(contact.Class) > 0 Then
-            myCertClass = "CLASS:" & contact.Sensitivity & vbCrLf
+            myCertClass = "CLASS:" & Choose(contact.Sensitivity + 1, "PUBLIC", "PRIVATE", "PRIVATE", "CONFIDENTIAL") & vbCrLf
         Else
             myCertClass = ""
         End If

@@ -209,10 +209,10 @@ Partial Public Class CVCard
 						bt = False
 
 					Else
-						' First and last name together count as a match only when the sought
-						' contact has a company name. Otherwise only a FileAs match is accepted.
-						If LastNameFound And FirstNameFound And lookForContact.CompanyName <> "" Then
-							' If both first and last name are found and match, but the company name don't insist on both last and first matching
+						' First and last name alone count as a match only when the sought contact
+						' has no company name, so a differing company is no match. Otherwise only a
+						' FileAs match is accepted.
+						If LastNameFound And FirstNameFound And lookForContact.CompanyName = "" Then
 							FoundAndMatched = True
 							EntryID = j2(4)
 							bt = False
@@ -312,6 +312,10 @@ Partial Public Class CVCard
 		err_handler:
 		CYSUtil.YSUtil_MsgBox("Warning: Could not write to file '" & fullPathName & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "VCardConverter.WriteToVCFFile")
 		Err.Clear()
+		' A file opened before the failure is closed; an error in closing it is passed over.
+		On Error GoTo -1
+		On Error Resume Next
+		objStrW.Close()
 	End Function
 #End Region
 

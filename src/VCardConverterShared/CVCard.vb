@@ -344,21 +344,22 @@ ErrHandler:
 			'UPGRADE_WARNING: Screen property Screen.mousePointer has a new behavior. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6BA9B8D2-2A32-4B6E-8D36-44949974A5B4"'
 			Cursor.Current = Cursors.Default
 			YSUtil_MsgBox("Error occurred at line " & lastLineNumber & ".  Reason: " & ex.Message, 0, "VCardConverter.ExportVCard")
+			ExportVCard = False
 		End Try
 	End Function
 
 	Public Function ImportFromFile(ByRef fullPathName As String, ByRef progressLabel As Object, ByRef progressLabel2 As Object, ByRef olImportFolder As Outlook.MAPIFolder) As Boolean
-		ImportVCardFromFile(fullPathName, progressLabel, progressLabel2, olImportFolder)
+		Return ImportVCardFromFile(fullPathName, progressLabel, progressLabel2, olImportFolder)
 	End Function
 
 	Public Function ImportFromCSVFile(ByRef fullPathName As String, ByRef progressLabel As Object, ByRef progressLabel2 As Object, ByRef olImportFolder As Outlook.MAPIFolder) As Boolean
-		ImportProcessCSVFile(fullPathName, progressLabel, progressLabel2, olImportFolder)
+		Return ImportProcessCSVFile(fullPathName, progressLabel, progressLabel2, olImportFolder)
 	End Function
 
 	''' <summary>
 	''' Reads the first line as column names and the later lines as rows, then hands the table to
-	''' ImportCSVToOutlookContacts. It returns False when the trial is used up or the header gives
-	''' no columns.
+	''' ImportCSVToOutlookContacts. It returns True once the file is read, and False when the trial
+	''' is used up, the header gives no columns or an error is shown.
 	''' </summary>
 	Private Function ImportProcessCSVFile(ByRef csvFile As String, ByRef progressLabel As C1.Win.C1SuperTooltip.C1SuperLabel, ByRef progressLabel2 As C1.Win.C1SuperTooltip.C1SuperLabel, ByRef olImportFolder As MAPIFolder) As Boolean
 		Dim sr As StreamReader
@@ -414,8 +415,8 @@ ErrHandler:
 
 			lLastLineNumber = 8
 			' In the data branch, parser state and sField carry over from line to line, so a
-			' quoted value or a row can continue on the next line. The line break that ReadLine
-			' drops is put back inside a quoted value.
+			' quoted value can continue on the next line. The line break that ReadLine drops is
+			' put back inside a quoted value; outside one, the line break ends the row.
 			While sr.EndOfStream = False
 				textLine = sr.ReadLine()
 				' The array holds the line's chars, one slot each (the bound is Length - 1).
@@ -430,8 +431,21 @@ ErrHandler:
 				' bIsFirstLine is False only while the header line is read. Once columns exist it
 				' turns True, and every later line is read as data.
 				If bIsFirstLine Then
-					' A quoted value left open at the end of the last line goes on here, after its line break.
-					If bIsValueQuoted Then sField = sField & vbCrLf
+					' A quoted value left open at the end of the last line goes on here, after its line
+					' break. A row whose last line ended after a value, or after a comma, ends there.
+					If bIsValueQuoted Then
+						sField = sField & vbCrLf
+					ElseIf bIsQuotedEndOfValue OrElse lIndex > 0 Then
+						oDR.Item(lIndex) = sField
+						oDT.Rows.Add(oDR)
+						oDT.AcceptChanges()
+
+						lIndex = 0
+						sField = String.Empty
+						oDR = oDT.NewRow
+						bIsFirstChar = True
+						bIsQuotedEndOfValue = False
+					End If
 					If Not oChars Is Nothing AndAlso oChars.Length > 0 Then
 						For oCharIndex As Int32 = 0 To oChars.Length - 1
 							If bIsFirstChar Then
@@ -463,18 +477,23 @@ ErrHandler:
 										lLastLineNumber = 24
 									End If
 								Else
-									' Data rows keep only quoted values. A char that is neither a
-									' quote nor a comma at the start of a value is skipped, so
-									' unquoted text never reaches sField. For example,
-									' "Ann",Smith,"x" fills the columns with "Ann", "" and "x".
-									Continue For
+									' An unquoted value is read up to the next comma, as the text
+									' after a closing quote is. For example, "Ann",Smith,"x" fills
+									' the columns with "Ann", "Smith" and "x".
+									sField = sField & CType(oChars(oCharIndex), String)
+									bIsFirstChar = False
+									bIsQuotedEndOfValue = True
 								End If
 							ElseIf bIsValueQuoted Then
 								If CType(oChars(oCharIndex), String) = """"c Then
-									' A closing quote on the last column ends the row at once. On
-									' any other column the value waits in the bIsQuotedEndOfValue
-									' state for a comma.
-									If lIndex = oDT.Columns.Count - 1 Then
+									' A doubled quote stands for one quote in the value. A closing
+									' quote on the last column ends the row at once. On any other
+									' column the value waits in the bIsQuotedEndOfValue state for a
+									' comma.
+									If oCharIndex < oChars.Length - 1 AndAlso oChars(oCharIndex + 1) = """"c Then
+										sField = sField & """"
+										oCharIndex += 1
+									ElseIf lIndex = oDT.Columns.Count - 1 Then
 										oDR.Item(lIndex) = sField
 										lIndex = 0
 										sField = String.Empty
@@ -606,10 +625,10 @@ ErrHandler:
 				End If
 			End While
 
-			' Flushes a row whose last value was closed but not followed by a comma, for example a
-			' final row shorter than the header.
+			' Flushes the last row when the file ends after one of its values or commas, as a line
+			' break ends a row above, for example a final row shorter than the header.
 			If bIsFirstLine AndAlso Not oDT Is Nothing AndAlso oDT.Columns.Count > 0 Then
-				If bIsQuotedEndOfValue Then
+				If bIsQuotedEndOfValue OrElse (lIndex > 0 AndAlso Not bIsValueQuoted) Then
 					oDR.Item(lIndex) = sField
 					oDT.Rows.Add(oDR)
 					oDT.AcceptChanges()
@@ -643,11 +662,14 @@ ErrHandler:
 			lLastLineNumber = 36
 			progressLabel.Text = m_newContacts
 			progressLabel2.Text = m_updatedExistingContacts
+			ImportProcessCSVFile = True
 		Catch ex As Exception
 			sMsg = "Error occurred. lastLineNumber = " & lLastLineNumber & " Reason: " & Err.Description
 			SVC = MsgBoxResult.Ok
 			sTitle = "VCardConverter.ImportCSVFromFile"
 			YSUtil_MsgBox(sMsg, SVC, sTitle)
+		Finally
+			If Not sr Is Nothing Then sr.Close()
 		End Try
 	End Function
 

@@ -10,16 +10,18 @@ Namespace VCardConverterShared
 #Region "PRIVATE FUNCTIONS"
 
         ''' <summary>
-        ''' Both "=0D=0A" and a literal "\n" decode to CRLF.
+        ''' Both "=0D=0A" and a literal "\n" decode to CRLF, and "\\" to one backslash: the text
+        ''' is cut at each "\\" first, so "C:\\new" stays "C:\new".
         ''' </summary>
         Private Function DecodeQuotedEncoding(ByRef Str_Renamed As String) As String
-            DecodeQuotedEncoding = Replace(Replace(Str_Renamed, "=0D=0A", vbCrLf), "\n", vbCrLf)
+            DecodeQuotedEncoding = String.Join("\", Array.ConvertAll(Split(Replace(Str_Renamed, "=0D=0A", vbCrLf), "\\"), Function(part) Replace(part, "\n", vbCrLf)))
         End Function
 
         Private Function EncodeQuotedEncoding(ByRef Str_Renamed As String) As String
-            ' CRLF is replaced before lone CR and LF, so a Windows line break becomes one "\n",
-            ' not two.
-            EncodeQuotedEncoding = Replace(Replace(Replace(Str_Renamed, vbCrLf, "\n"), vbCr, "\n"), vbLf, "\n")
+            ' A backslash is doubled first, so that text such as "C:\new" is not read back as a
+            ' line break. CRLF is replaced before lone CR and LF, so a Windows line break becomes
+            ' one "\n", not two.
+            EncodeQuotedEncoding = Replace(Replace(Replace(Replace(Str_Renamed, "\", "\\"), vbCrLf, "\n"), vbCr, "\n"), vbLf, "\n")
         End Function
 
         Private Function EscapeCharacters(ByRef Str_Renamed As String) As String
