@@ -90,7 +90,8 @@ Public Class CsvTests
     <Fact>
     Public Sub AFolderExportedToCsvComesBackWithTheSameFields()
         Run(Ann & " MiddleName=Marie Title=Dr. Suffix=Jr. Department=Sales JobTitle=Manager HomeTelephoneNumber=555-2000 MobileTelephoneNumber=555-3000 Email2Address=ann2@example.org BusinessAddressStreet=""1 Main St"" BusinessAddressCity=Springfield HomeAddressCountry=USA Birthday=1985-03-07 Spouse=Sam Profession=Engineer Categories=Friends")
-        Contact(1).Body = "Line one" & vbCrLf & "Line two"
+        Contact(1).Body = "Line one" & vbCrLf & "He said ""hi"""
+        Contact(1).BusinessAddressStreet = "1 Main St" & vbCrLf & "Bldg 4\North"
         Dim fields() As String = {"FirstName", "LastName", "MiddleName", "Title", "Suffix", "FullName", "FileAs", "CompanyName", "Department", "JobTitle", "Profession", "Spouse",
             "BusinessTelephoneNumber", "HomeTelephoneNumber", "MobileTelephoneNumber", "Email1Address", "Email2Address", "BusinessAddress", "HomeAddress", "Body", "Birthday", "Anniversary", "Categories", "WebPage"}
         Dim original = fields.Select(Function(f) CallByName(Contact(1), f, CallType.Get)).ToArray()

@@ -161,22 +161,22 @@ Public Class CSVConvert
             If Len(contact.BusinessAddress) > 0 Then
 
                 'BusinessAddressPostOfficeBox()
-                drContacts("Business Address PO Box") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressPostOfficeBox)) & Chr(34)
+                drContacts("Business Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressPostOfficeBox))) & Chr(34)
 
                 'BusinessAddressStreet()
-                drContacts("Business Street") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressStreet)) & Chr(34)
+                drContacts("Business Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressStreet))) & Chr(34)
 
                 'BusinessAddressCity()
-                drContacts("Business City") = Chr(34) & Convert.ToString(contact.BusinessAddressCity) & Chr(34)
+                drContacts("Business City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessAddressCity)) & Chr(34)
 
                 'BusinessAddressState()
-                drContacts("Business State") = Chr(34) & Convert.ToString(contact.BusinessAddressState) & Chr(34)
+                drContacts("Business State") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessAddressState)) & Chr(34)
 
                 'BusinessAddressPostalCode()
-                drContacts("Business Postal Code") = Chr(34) & Convert.ToString(contact.BusinessAddressPostalCode) & Chr(34)
+                drContacts("Business Postal Code") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessAddressPostalCode)) & Chr(34)
 
                 'BusinessAddressCountry()
-                drContacts("Business Country/Region") = Chr(34) & Convert.ToString(contact.BusinessAddressCountry) & Chr(34)
+                drContacts("Business Country/Region") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessAddressCountry)) & Chr(34)
 
             Else
                 ' An empty field is stored as two quote characters (""), not as an empty string or
@@ -194,22 +194,22 @@ Public Class CSVConvert
             If Len(contact.HomeAddress) > 0 Then
 
                 'HomeAddressPostOfficeBox()
-                drContacts("Home Address PO Box") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressPostOfficeBox)) & Chr(34)
+                drContacts("Home Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressPostOfficeBox))) & Chr(34)
 
                 'HomeAddressStreet()
-                drContacts("Home Street") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressStreet)) & Chr(34)
+                drContacts("Home Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressStreet))) & Chr(34)
 
                 'HomeAddressCity()
-                drContacts("Home City") = Chr(34) & Convert.ToString(contact.HomeAddressCity) & Chr(34)
+                drContacts("Home City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeAddressCity)) & Chr(34)
 
                 'HomeAddressState()
-                drContacts("Home State") = Chr(34) & Convert.ToString(contact.HomeAddressState) & Chr(34)
+                drContacts("Home State") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeAddressState)) & Chr(34)
 
                 'HomeAddressPostalCode()
-                drContacts("Home Postal Code") = Chr(34) & Convert.ToString(contact.HomeAddressPostalCode) & Chr(34)
+                drContacts("Home Postal Code") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeAddressPostalCode)) & Chr(34)
 
                 'HomeAddressCountry()
-                drContacts("Home Country/Region") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressCountry)) & Chr(34)
+                drContacts("Home Country/Region") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressCountry))) & Chr(34)
             Else
                 drContacts("Home Address PO Box") = Chr(34) & Chr(34)
                 drContacts("Home Street") = Chr(34) & Chr(34)
@@ -224,22 +224,22 @@ Public Class CSVConvert
             If Len(contact.OtherAddress) > 0 Then
 
                 'OtherAddressPostOfficeBox()
-                drContacts("Other Address PO Box") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressPostOfficeBox)) & Chr(34)
+                drContacts("Other Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressPostOfficeBox))) & Chr(34)
 
                 'OtherAddressStreet()
-                drContacts("Other Street") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressStreet)) & Chr(34)
+                drContacts("Other Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressStreet))) & Chr(34)
 
                 'OtherAddressCity()
-                drContacts("Other City") = Chr(34) & Convert.ToString(contact.OtherAddressCity) & Chr(34)
+                drContacts("Other City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherAddressCity)) & Chr(34)
 
                 'OtherAddressState()
-                drContacts("Other State") = Chr(34) & Convert.ToString(contact.OtherAddressState) & Chr(34)
+                drContacts("Other State") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherAddressState)) & Chr(34)
 
                 'OtherAddressPostalCode()
-                drContacts("Other Postal Code") = Chr(34) & Convert.ToString(contact.OtherAddressPostalCode) & Chr(34)
+                drContacts("Other Postal Code") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherAddressPostalCode)) & Chr(34)
 
                 'OtherAddressCountry()
-                drContacts("Other Country/Region") = Chr(34) & Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressCountry)) & Chr(34)
+                drContacts("Other Country/Region") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressCountry))) & Chr(34)
             Else
                 drContacts("Other Address PO Box") = Chr(34) & Chr(34)
                 drContacts("Other Street") = Chr(34) & Chr(34)
@@ -275,7 +275,7 @@ Public Class CSVConvert
 
             'OfficeLocation
             If Len(contact.OfficeLocation) > 0 Then
-                drContacts("Office Location") = Chr(34) & Convert.ToString(contact.OfficeLocation) & Chr(34)
+                drContacts("Office Location") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OfficeLocation)) & Chr(34)
             Else
                 drContacts("Office Location") = Chr(34) & Chr(34)
             End If
@@ -284,42 +284,42 @@ Public Class CSVConvert
             'ManagerName
             'Contact Name: Manager's Name
             If Len(contact.ManagerName) > 0 Then
-                drContacts("Manager's Name") = Chr(34) & Convert.ToString(contact.ManagerName) & Chr(34)
+                drContacts("Manager's Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.ManagerName)) & Chr(34)
             Else
                 drContacts("Manager's Name") = Chr(34) & Chr(34)
             End If
 
             'AssistantName
             If Len(contact.AssistantName) > 0 Then
-                drContacts("Assistant's Name") = Chr(34) & Convert.ToString(contact.AssistantName) & Chr(34)
+                drContacts("Assistant's Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.AssistantName)) & Chr(34)
             Else
                 drContacts("Assistant's Name") = Chr(34) & Chr(34)
             End If
 
             'Anniversary
             If Len(contact.Anniversary) > 0 Then
-                drContacts("Anniversary") = Chr(34) & Convert.ToString(contact.Anniversary) & Chr(34)
+                drContacts("Anniversary") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Anniversary)) & Chr(34)
             Else
                 drContacts("Anniversary") = Chr(34) & Chr(34)
             End If
 
             'InternetFreeBusyAddress
             If Len(contact.InternetFreeBusyAddress) > 0 Then
-                drContacts("Internet Free Busy") = Chr(34) & Convert.ToString(contact.InternetFreeBusyAddress) & Chr(34)
+                drContacts("Internet Free Busy") = Chr(34) & DoubleQuotes(Convert.ToString(contact.InternetFreeBusyAddress)) & Chr(34)
             Else
                 drContacts("Internet Free Busy") = Chr(34) & Chr(34)
             End If
 
             'Spouse
             If Len(contact.Spouse) > 0 Then
-                drContacts("Spouse") = Chr(34) & Convert.ToString(contact.Spouse) & Chr(34)
+                drContacts("Spouse") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Spouse)) & Chr(34)
             Else
                 drContacts("Spouse") = Chr(34) & Chr(34)
             End If
 
             'Gender
             If Len(contact.Gender) > 0 Then
-                drContacts("Gender") = Chr(34) & Convert.ToString(contact.Gender) & Chr(34)
+                drContacts("Gender") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Gender)) & Chr(34)
             Else
                 drContacts("Gender") = Chr(34) & Chr(34)
             End If
@@ -345,12 +345,12 @@ Public Class CSVConvert
         Try
             ' These six are written unconditionally. Convert.ToString of Nothing gives "", so an
             ' absent name part still becomes two quote characters.
-            drContacts("Title") = Chr(34) & Convert.ToString(contact.title) & Chr(34)
-            drContacts("First Name") = Chr(34) & Convert.ToString(contact.FirstName) & Chr(34)
-            drContacts("Middle Name") = Chr(34) & Convert.ToString(contact.MiddleName) & Chr(34)
-            drContacts("Last Name") = Chr(34) & Convert.ToString(contact.LastName) & Chr(34)
-            drContacts("Suffix") = Chr(34) & Convert.ToString(contact.Suffix) & Chr(34)
-            drContacts("Initials") = Chr(34) & Convert.ToString(contact.Initials) & Chr(34)
+            drContacts("Title") = Chr(34) & DoubleQuotes(Convert.ToString(contact.title)) & Chr(34)
+            drContacts("First Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.FirstName)) & Chr(34)
+            drContacts("Middle Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.MiddleName)) & Chr(34)
+            drContacts("Last Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.LastName)) & Chr(34)
+            drContacts("Suffix") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Suffix)) & Chr(34)
+            drContacts("Initials") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Initials)) & Chr(34)
 
         Catch ex As Exception
             Str = "Error occurred.  Reason: " & Err.Description
@@ -375,7 +375,7 @@ Public Class CSVConvert
             If Len(contact.CompanyName) > 0 Then
                 ' CompanyName fills the Company column. An empty or missing name yields "" inside
                 ' quotes.
-                drContacts("Company") = Chr(34) & Convert.ToString(contact.CompanyName) & Chr(34)
+                drContacts("Company") = Chr(34) & DoubleQuotes(Convert.ToString(contact.CompanyName)) & Chr(34)
             Else
                 drContacts("Company") = Chr(34) & Chr(34)
             End If
@@ -400,7 +400,7 @@ Public Class CSVConvert
         Try
             If Len(contact.JobTitle) > 0 Then
                 ' JobTitle fills the "Job Title" column under the same empty rule.
-                drContacts("Job Title") = Chr(34) & Convert.ToString(contact.JobTitle) & Chr(34)
+                drContacts("Job Title") = Chr(34) & DoubleQuotes(Convert.ToString(contact.JobTitle)) & Chr(34)
             Else
                 drContacts("Job Title") = Chr(34) & Chr(34)
             End If
@@ -426,7 +426,7 @@ Public Class CSVConvert
         Try
             ' The Profession property fills the Profession column under the same empty rule.
             If Len(contact.Profession) > 0 Then
-                drContacts("Profession") = Chr(34) & Convert.ToString(contact.Profession) & Chr(34)
+                drContacts("Profession") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Profession)) & Chr(34)
             Else
                 drContacts("Profession") = Chr(34) & Chr(34)
             End If
@@ -450,7 +450,7 @@ Public Class CSVConvert
 
         Try
             If Len(contact.Department) > 0 Then
-                drContacts("Department") = Chr(34) & Convert.ToString(contact.Department) & Chr(34)
+                drContacts("Department") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Department)) & Chr(34)
             Else
                 drContacts("Department") = Chr(34) & Chr(34)
             End If
@@ -474,14 +474,14 @@ Public Class CSVConvert
         Try
             ' BusinessTelephoneNumber() As String
             If Len(contact.BusinessTelephoneNumber) > 0 Then
-                drContacts("Business Phone") = Chr(34) & Convert.ToString(contact.BusinessTelephoneNumber) & Chr(34)
+                drContacts("Business Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Business Phone") = Chr(34) & Chr(34)
             End If
 
             ' BusinessFaxNumber() As String
             If Len(contact.BusinessFaxNumber) > 0 Then
-                drContacts("Business Fax") = Chr(34) & Convert.ToString(contact.BusinessFaxNumber) & Chr(34)
+                drContacts("Business Fax") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessFaxNumber)) & Chr(34)
             Else
                 drContacts("Business Fax") = Chr(34) & Chr(34)
             End If
@@ -489,21 +489,21 @@ Public Class CSVConvert
 
             ' HomeTelephoneNumber() As String
             If Len(contact.HomeTelephoneNumber) > 0 Then
-                drContacts("Home Phone") = Chr(34) & Convert.ToString(contact.HomeTelephoneNumber) & Chr(34)
+                drContacts("Home Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Home Phone") = Chr(34) & Chr(34)
             End If
 
             ' HomeFaxNumber() As String
             If Len(contact.HomeFaxNumber) > 0 Then
-                drContacts("Home Fax") = Chr(34) & Convert.ToString(contact.HomeFaxNumber) & Chr(34)
+                drContacts("Home Fax") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeFaxNumber)) & Chr(34)
             Else
                 drContacts("Home Fax") = Chr(34) & Chr(34)
             End If
 
             ' OtherTelephoneNumber() As String
             If Len(contact.OtherTelephoneNumber) > 0 Then
-                drContacts("Other Phone") = Chr(34) & Convert.ToString(contact.OtherTelephoneNumber) & Chr(34)
+                drContacts("Other Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Other Phone") = Chr(34) & Chr(34)
             End If
@@ -513,7 +513,7 @@ Public Class CSVConvert
             'vCard Name: OTHER;FAX
             ' OtherFaxNumber() As String
             If Len(contact.OtherFaxNumber) > 0 Then
-                drContacts("Other Fax") = Chr(34) & Convert.ToString(contact.OtherFaxNumber) & Chr(34)
+                drContacts("Other Fax") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherFaxNumber)) & Chr(34)
             Else
                 drContacts("Other Fax") = Chr(34) & Chr(34)
             End If
@@ -523,21 +523,21 @@ Public Class CSVConvert
             ' System.Data.DataRow: Mobile Phone
             ' MobileTelephoneNumber()
             If Len(contact.MobileTelephoneNumber) > 0 Then
-                drContacts("Mobile Phone") = Chr(34) & Convert.ToString(contact.MobileTelephoneNumber) & Chr(34)
+                drContacts("Mobile Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.MobileTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Mobile Phone") = Chr(34) & Chr(34)
             End If
 
             'PagerNumber() As String
             If Len(contact.PagerNumber) > 0 Then
-                drContacts("Pager") = Chr(34) & Convert.ToString(contact.PagerNumber) & Chr(34)
+                drContacts("Pager") = Chr(34) & DoubleQuotes(Convert.ToString(contact.PagerNumber)) & Chr(34)
             Else
                 drContacts("Pager") = Chr(34) & Chr(34)
             End If
 
             'AssistentTelephoneNumber() As String
             If Len(contact.AssistantTelephoneNumber) > 0 Then
-                drContacts("Assistant's Phone") = Chr(34) & Convert.ToString(contact.AssistantTelephoneNumber) & Chr(34)
+                drContacts("Assistant's Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.AssistantTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Assistant's Phone") = Chr(34) & Chr(34)
             End If
@@ -545,28 +545,28 @@ Public Class CSVConvert
 
             ' CallbackTelephoneNumber() As String
             If Len(contact.CallbackTelephoneNumber) > 0 Then
-                drContacts("Callback") = Chr(34) & Convert.ToString(contact.CallbackTelephoneNumber) & Chr(34)
+                drContacts("Callback") = Chr(34) & DoubleQuotes(Convert.ToString(contact.CallbackTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Callback") = Chr(34) & Chr(34)
             End If
 
             'CarTelephoneNumber() As String
             If Len(contact.CarTelephoneNumber) > 0 Then
-                drContacts("Car Phone") = Chr(34) & Convert.ToString(contact.CarTelephoneNumber) & Chr(34)
+                drContacts("Car Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.CarTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Car Phone") = Chr(34) & Chr(34)
             End If
 
             ' CompanyMainTelephoneNumber() As String
             If Len(contact.CompanyMainTelephoneNumber) > 0 Then
-                drContacts("Company Main Phone") = Chr(34) & Convert.ToString(contact.CompanyMainTelephoneNumber) & Chr(34)
+                drContacts("Company Main Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.CompanyMainTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Company Main Phone") = Chr(34) & Chr(34)
             End If
 
             'ISDNNumber() As String
             If Len(contact.ISDNNumber) > 0 Then
-                drContacts("ISDN") = Chr(34) & Convert.ToString(contact.ISDNNumber) & Chr(34)
+                drContacts("ISDN") = Chr(34) & DoubleQuotes(Convert.ToString(contact.ISDNNumber)) & Chr(34)
             Else
                 drContacts("ISDN") = Chr(34) & Chr(34)
             End If
@@ -574,7 +574,7 @@ Public Class CSVConvert
 
             'RadioTelephoneNumber() As String
             If Len(contact.RadioTelephoneNumber) > 0 Then
-                drContacts("Radio Phone") = Chr(34) & Convert.ToString(contact.RadioTelephoneNumber) & Chr(34)
+                drContacts("Radio Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.RadioTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Radio Phone") = Chr(34) & Chr(34)
             End If
@@ -582,14 +582,14 @@ Public Class CSVConvert
 
             ' PrimaryTelephoneNumber() As String
             If Len(contact.PrimaryTelephoneNumber) > 0 Then
-                drContacts("Primary Phone") = Chr(34) & Convert.ToString(contact.PrimaryTelephoneNumber) & Chr(34)
+                drContacts("Primary Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.PrimaryTelephoneNumber)) & Chr(34)
             Else
                 drContacts("Primary Phone") = Chr(34) & Chr(34)
             End If
 
             'TtyTddTelephoneNumber() As String
             If Len(contact.TTYTDDTelephoneNumber) > 0 Then
-                drContacts("TTY/TDD Phone") = Chr(34) & Convert.ToString(contact.TTYTDDTelephoneNumber) & Chr(34)
+                drContacts("TTY/TDD Phone") = Chr(34) & DoubleQuotes(Convert.ToString(contact.TTYTDDTelephoneNumber)) & Chr(34)
             Else
                 drContacts("TTY/TDD Phone") = Chr(34) & Chr(34)
             End If
@@ -599,7 +599,7 @@ Public Class CSVConvert
             'Outlook Field Name: ACCOUNT
             'vCard Name: TELEX
             If Len(contact.Account) > 0 Then
-                drContacts("Account") = Chr(34) & Convert.ToString(contact.Account) & Chr(34)
+                drContacts("Account") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Account)) & Chr(34)
             Else
                 drContacts("Account") = Chr(34) & Chr(34)
             End If
@@ -626,7 +626,7 @@ Public Class CSVConvert
             If Len(contact.Body) > 0 Then
                 ' The body is written without EncodeQuotedEncoding, so any line breaks in the
                 ' notes stay inside the quoted value as they are.
-                drContacts("Notes") = Chr(34) & Convert.ToString(contact.Body) & Chr(34)
+                drContacts("Notes") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Body)) & Chr(34)
             Else
                 drContacts("Notes") = Chr(34) & Chr(34)
             End If
@@ -652,9 +652,9 @@ Public Class CSVConvert
         Try
             ' Email1Address()
             If Len(contact.Email1Address) > 0 Then
-                drContacts("E-mail Address") = Chr(34) & Convert.ToString(contact.Email1Address) & Chr(34)
-                drContacts("E-mail Type") = Chr(34) & Convert.ToString(contact.Email1AddressType) & Chr(34)
-                drContacts("E-mail Display Name") = Chr(34) & Convert.ToString(contact.Email1DisplayName) & Chr(34)
+                drContacts("E-mail Address") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email1Address)) & Chr(34)
+                drContacts("E-mail Type") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email1AddressType)) & Chr(34)
+                drContacts("E-mail Display Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email1DisplayName)) & Chr(34)
             Else
                 drContacts("E-mail Address") = Chr(34) & Chr(34)
                 drContacts("E-mail Type") = Chr(34) & Chr(34)
@@ -663,9 +663,9 @@ Public Class CSVConvert
 
             ' Email2Address()
             If Len(contact.Email2Address) > 0 Then
-                drContacts("E-mail 2 Address") = Chr(34) & Convert.ToString(contact.Email2Address) & Chr(34)
-                drContacts("E-mail 2 Type") = Chr(34) & Convert.ToString(contact.Email2AddressType) & Chr(34)
-                drContacts("E-mail 2 Display Name") = Chr(34) & Convert.ToString(contact.Email2DisplayName) & Chr(34)
+                drContacts("E-mail 2 Address") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email2Address)) & Chr(34)
+                drContacts("E-mail 2 Type") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email2AddressType)) & Chr(34)
+                drContacts("E-mail 2 Display Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email2DisplayName)) & Chr(34)
             Else
                 drContacts("E-mail 2 Address") = Chr(34) & Chr(34)
                 drContacts("E-mail 2 Type") = Chr(34) & Chr(34)
@@ -674,9 +674,9 @@ Public Class CSVConvert
 
             ' Email3Address() 
             If Len(contact.Email3Address) > 0 Then
-                drContacts("E-mail 3 Address") = Chr(34) & Convert.ToString(contact.Email3Address) & Chr(34)
-                drContacts("E-mail 3 Type") = Chr(34) & Convert.ToString(contact.Email3AddressType) & Chr(34)
-                drContacts("E-mail 3 Display Name") = Chr(34) & Convert.ToString(contact.Email3DisplayName) & Chr(34)
+                drContacts("E-mail 3 Address") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email3Address)) & Chr(34)
+                drContacts("E-mail 3 Type") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email3AddressType)) & Chr(34)
+                drContacts("E-mail 3 Display Name") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Email3DisplayName)) & Chr(34)
             Else
                 drContacts("E-mail 3 Address") = Chr(34) & Chr(34)
                 drContacts("E-mail 3 Type") = Chr(34) & Chr(34)
@@ -705,7 +705,7 @@ Public Class CSVConvert
         Try
             'Categories
             If Len(contact.Categories) > 0 Then
-                drContacts("Categories") = Chr(34) & Convert.ToString(contact.Categories) & Chr(34)
+                drContacts("Categories") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Categories)) & Chr(34)
             Else
                 drContacts("Categories") = Chr(34) & Chr(34)
             End If
@@ -733,7 +733,7 @@ Public Class CSVConvert
             ' Class
             ' Sensitivity
             If Len(contact.Class) > 0 Then
-                drContacts("Sensitivity") = Chr(34) & Convert.ToString(contact.Sensitivity) & Chr(34)
+                drContacts("Sensitivity") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Sensitivity)) & Chr(34)
             Else
                 drContacts("Sensitivity") = Chr(34) & Chr(34)
             End If
@@ -759,7 +759,7 @@ Public Class CSVConvert
             'URL()
             'WebPage()
             If Len(contact.WebPage) > 0 Then
-                drContacts("Web Page") = Chr(34) & Convert.ToString(contact.WebPage) & Chr(34)
+                drContacts("Web Page") = Chr(34) & DoubleQuotes(Convert.ToString(contact.WebPage)) & Chr(34)
             Else
                 drContacts("Web Page") = Chr(34) & Chr(34)
             End If
@@ -792,7 +792,7 @@ Public Class CSVConvert
                 If IsDate(contact.Birthday) Then
                     ' Convert.ToString formats a date with the current culture, so the text in
                     ' this column follows the machine's regional settings.
-                    drContacts("Birthday") = Chr(34) & Convert.ToString(contact.Birthday) & Chr(34)
+                    drContacts("Birthday") = Chr(34) & DoubleQuotes(Convert.ToString(contact.Birthday)) & Chr(34)
                 End If
             Else
                 drContacts("Birthday") = Chr(34) & Chr(34)
@@ -827,7 +827,8 @@ Public Class CSVConvert
             ' whitespace or DBNull (which Convert.ToString turns into "") leaves the contact's
             ' current value alone. A blank cell therefore never clears data already on the
             ' contact. The value written is the raw cell, not the trimmed text, so surrounding
-            ' spaces are kept.
+            ' spaces are kept; streets and countries get back the line breaks that the export
+            ' writes as "\n".
             If drContact.Table.Columns.Contains("Title") AndAlso Convert.ToString(drContact("Title")).Trim().Length > 0 Then
                 oContact.title = drContact("Title")
             End If
@@ -863,7 +864,7 @@ Public Class CSVConvert
             End If
             ' Business Adresse
             If drContact.Table.Columns.Contains("Business Street") AndAlso Convert.ToString(drContact("Business Street")).Trim().Length > 0 Then
-                oContact.BusinessAddressStreet = drContact("Business Street")
+                oContact.BusinessAddressStreet = DecodeQuotedEncoding(CStr(drContact("Business Street")))
             End If
 
             iLastLine = 8
@@ -886,7 +887,7 @@ Public Class CSVConvert
 
             ' Home Adresse
             If drContact.Table.Columns.Contains("Home Street") AndAlso Convert.ToString(drContact("Home Street")).Trim().Length > 0 Then
-                oContact.HomeAddressStreet = drContact("Home Street")
+                oContact.HomeAddressStreet = DecodeQuotedEncoding(CStr(drContact("Home Street")))
             End If
 
             If drContact.Table.Columns.Contains("Home City") AndAlso Convert.ToString(drContact("Home City")).Trim().Length > 0 Then
@@ -903,13 +904,13 @@ Public Class CSVConvert
             End If
 
             If drContact.Table.Columns.Contains("Home Country/Region") AndAlso Convert.ToString(drContact("Home Country/Region")).Trim().Length > 0 Then
-                oContact.HomeAddressCountry = drContact("Home Country/Region")
+                oContact.HomeAddressCountry = DecodeQuotedEncoding(CStr(drContact("Home Country/Region")))
             End If
 
             ' Other Adresse
             iLastLine = 14
             If drContact.Table.Columns.Contains("Other Street") AndAlso Convert.ToString(drContact("Other Street")).Trim().Length > 0 Then
-                oContact.OtherAddressStreet = drContact("Other Street")
+                oContact.OtherAddressStreet = DecodeQuotedEncoding(CStr(drContact("Other Street")))
             End If
 
             If drContact.Table.Columns.Contains("Other City") AndAlso Convert.ToString(drContact("Other City")).Trim().Length > 0 Then
@@ -926,7 +927,7 @@ Public Class CSVConvert
             End If
 
             If drContact.Table.Columns.Contains("Other Country/Region") AndAlso Convert.ToString(drContact("Other Country/Region")).Trim().Length > 0 Then
-                oContact.OtherAddressCountry = drContact("Other Country/Region")
+                oContact.OtherAddressCountry = DecodeQuotedEncoding(CStr(drContact("Other Country/Region")))
             End If
 
             If drContact.Table.Columns.Contains("Assistant's Phone") AndAlso Convert.ToString(drContact("Assistant's Phone")).Trim().Length > 0 Then
@@ -1195,22 +1196,25 @@ Public Class CSVConvert
     ''' Two markers are turned back into vbNewLine: the quoted-printable pair "=0D=0A" and the
     ''' two-character text "\n" that EncodeQuotedEncoding writes. CompareMethod.Text makes the match
     ''' case-insensitive, so "=0d=0a" and "\N" are also converted. For example,
-    ''' "Line1=0d=0aLine2\NLine3" becomes three lines.
+    ''' "Line1=0d=0aLine2\NLine3" becomes three lines. The doubled backslash that
+    ''' EncodeQuotedEncoding writes becomes one again, and the text is cut at it first, so
+    ''' "C:\\new" stays "C:\new".
     ''' </summary>
-    Private Function DecodeQuotedEncoding(ByRef Str_Renamed As String) As String
+    Private Shared Function DecodeQuotedEncoding(ByRef Str_Renamed As String) As String
         ' Changes only seen using compare mode vs. binary mode
-        Return Replace(Replace(Str_Renamed, "=0D=0A", vbNewLine, , , CompareMethod.Text), "\n", vbNewLine, , , CompareMethod.Text)
+        Return String.Join("\", Array.ConvertAll(Split(Replace(Str_Renamed, "=0D=0A", vbNewLine, , , CompareMethod.Text), "\\"), Function(part) Replace(part, "\n", vbNewLine, , , CompareMethod.Text)))
     End Function
 
     ''' <summary>
     ''' Order matters here. vbNewLine (CR+LF) is replaced first, so a Windows line break becomes one
     ''' "\n" instead of two. Only then are lone CR and lone LF replaced. For example, "A" &amp;
     ''' vbCrLf &amp; "B" &amp; vbLf &amp; "C" becomes the single line "A\nB\nC". If vbCr or vbLf
-    ''' were replaced first, the CR+LF pair would turn into "\n\n".
+    ''' were replaced first, the CR+LF pair would turn into "\n\n". A backslash is doubled before
+    ''' all of them, so that text such as "C:\new" is not read back as a line break.
     ''' </summary>
     Private Function EncodeQuotedEncoding(ByRef Str_Renamed As String) As String
         ' Changes only seen using compare mode vs. binary mode
-        Return Replace(Replace(Replace(Str_Renamed, vbNewLine, "\n", , , CompareMethod.Text), vbCr, "\n", , , CompareMethod.Text), vbLf, "\n", , , CompareMethod.Text)
+        Return Replace(Replace(Replace(Replace(Str_Renamed, "\", "\\"), vbNewLine, "\n", , , CompareMethod.Text), vbCr, "\n", , , CompareMethod.Text), vbLf, "\n", , , CompareMethod.Text)
     End Function
 
     ''' <summary>
@@ -1220,9 +1224,16 @@ Public Class CSVConvert
     ''' <returns></returns>
     ''' <remarks>Not usd at this time, no support for ; or , characters</remarks>
     Private Function EscapeCharacters(ByRef Str_Renamed As String) As String
-        ' Replaces each ";" with a single backslash and each "," with a backslash followed by a
-        ' comma.
-        Return Replace(Replace(Str_Renamed, ";", "\"), ",", "\,")
+        ' Puts a backslash before each ";" and each ",", as UnEscapeCharacters reads them back.
+        Return Replace(Replace(Str_Renamed, ";", "\;"), ",", "\,")
+    End Function
+
+    ''' <summary>
+    ''' Doubles each double quote, as a value inside CSV quotes must: He said "hi" becomes
+    ''' He said ""hi"".
+    ''' </summary>
+    Private Function DoubleQuotes(ByVal Str_Renamed As String) As String
+        Return Replace(Str_Renamed, Chr(34), Chr(34) & Chr(34))
     End Function
 
     ''' <summary>
