@@ -27,7 +27,7 @@ Public Class CVCardConverter
 
 #Region "CONSTRUCTORS AND DESTRUCTORS"
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         Me.m_engine = Nothing
     End Sub
 #End Region
@@ -72,7 +72,7 @@ Public Class CVCardConverter
 #Region "FUNCTIONS: IModuleAPI"
 
     Function YSStartup(ByRef Engine As Object) As Integer Implements IModuleAPI.YSStartup
-        On Error GoTo Catch_Renamed
+        On Error GoTo ErrHandler
 Startup:
         ' Only the first engine passed in is kept. Later calls do not replace it.
         If m_engine Is Nothing Then
@@ -82,13 +82,13 @@ Startup:
         SaveSetting(YSUtil_GetAppTitle(), m_section, "AddInId", CStr(m_addInId))
         Exit Function
 ' Startup errors are shown and cleared, and the function still returns 0.
-Catch_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "VCardConverter.Startup")
         Err.Clear()
     End Function
 
     Function YSShutdown() As Integer Implements IModuleAPI.YSShutdown
-        On Error GoTo Catch_Renamed
+        On Error GoTo ErrHandler
 Shutdown:
         ' CreateObject resolves the ProgID at run time. If it fails, the handler runs and the
         ' log entry and reference releases below are skipped.
@@ -101,12 +101,12 @@ Shutdown:
         m_engine = Nothing
         m_langStrings = Nothing
         Exit Function
-Catch_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error ocurred during shutdown.  Reason: " & Err.Description, , "VCardConverter.YSShutdown")
     End Function
 
     Function YSSendMessage(ByRef theMessage As String) As String Implements IModuleAPI.YSSendMessage
-        On Error GoTo Catch_Renamed
+        On Error GoTo ErrHandler
         YSSendMessage = ""
 SendMessage:
         Dim strKeystroke As String
@@ -148,12 +148,12 @@ SendMessage:
             Next i
         End If
         Exit Function
-Catch_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "VCardConverter.SendMessage")
     End Function
 
     Function YSExplorerOpen(ByVal explorer As Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerOpen
-        On Error GoTo Catch_Renamed
+        On Error GoTo ErrHandler
 ExplorerOpen:
         ' Language strings are reloaded on every explorer open, before any button or message
         ' uses them.
@@ -169,7 +169,7 @@ ExplorerOpen:
         enabled = CInt(GetSetting(YSUtil_GetAppTitle(), m_section, "EnableButton", "1"))
         If enabled Then m_engine.YSAddButtonExplorer(Me, 1, 1084, m_strButtonTitle, True, explorer)
         Exit Function
-Catch_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "VCardConverter.YSExplorerOpen")
     End Function
 
@@ -322,7 +322,7 @@ Catch_Renamed:
 
 End Class
 
-Module Globals_Renamed
+Module Globals
     ''' <summary>
     ''' Section name used for registry settings, log entries and language strings.
     ''' </summary>

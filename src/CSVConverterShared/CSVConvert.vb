@@ -1200,9 +1200,9 @@ Public Class CSVConvert
     ''' EncodeQuotedEncoding writes becomes one again, and the text is cut at it first, so
     ''' "C:\\new" stays "C:\new".
     ''' </summary>
-    Private Shared Function DecodeQuotedEncoding(ByRef Str_Renamed As String) As String
+    Private Shared Function DecodeQuotedEncoding(ByRef text As String) As String
         ' Changes only seen using compare mode vs. binary mode
-        Return String.Join("\", Array.ConvertAll(Split(Replace(Str_Renamed, "=0D=0A", vbNewLine, , , CompareMethod.Text), "\\"), Function(part) Replace(part, "\n", vbNewLine, , , CompareMethod.Text)))
+        Return String.Join("\", Array.ConvertAll(Split(Replace(text, "=0D=0A", vbNewLine, , , CompareMethod.Text), "\\"), Function(part) Replace(part, "\n", vbNewLine, , , CompareMethod.Text)))
     End Function
 
     ''' <summary>
@@ -1212,39 +1212,39 @@ Public Class CSVConvert
     ''' were replaced first, the CR+LF pair would turn into "\n\n". A backslash is doubled before
     ''' all of them, so that text such as "C:\new" is not read back as a line break.
     ''' </summary>
-    Private Function EncodeQuotedEncoding(ByRef Str_Renamed As String) As String
+    Private Function EncodeQuotedEncoding(ByRef text As String) As String
         ' Changes only seen using compare mode vs. binary mode
-        Return Replace(Replace(Replace(Replace(Str_Renamed, "\", "\\"), vbNewLine, "\n", , , CompareMethod.Text), vbCr, "\n", , , CompareMethod.Text), vbLf, "\n", , , CompareMethod.Text)
+        Return Replace(Replace(Replace(Replace(text, "\", "\\"), vbNewLine, "\n", , , CompareMethod.Text), vbCr, "\n", , , CompareMethod.Text), vbLf, "\n", , , CompareMethod.Text)
     End Function
 
     ''' <summary>
     ''' Handles the reserved characters ; and ,
     ''' </summary>
-    ''' <param name="Str_Renamed"></param>
+    ''' <param name="text"></param>
     ''' <returns></returns>
     ''' <remarks>Not usd at this time, no support for ; or , characters</remarks>
-    Private Function EscapeCharacters(ByRef Str_Renamed As String) As String
+    Private Function EscapeCharacters(ByRef text As String) As String
         ' Puts a backslash before each ";" and each ",", as UnEscapeCharacters reads them back.
-        Return Replace(Replace(Str_Renamed, ";", "\;"), ",", "\,")
+        Return Replace(Replace(text, ";", "\;"), ",", "\,")
     End Function
 
     ''' <summary>
     ''' Doubles each double quote, as a value inside CSV quotes must: He said "hi" becomes
     ''' He said ""hi"".
     ''' </summary>
-    Private Function DoubleQuotes(ByVal Str_Renamed As String) As String
-        Return Replace(Str_Renamed, Chr(34), Chr(34) & Chr(34))
+    Private Function DoubleQuotes(ByVal text As String) As String
+        Return Replace(text, Chr(34), Chr(34) & Chr(34))
     End Function
 
     ''' <summary>
     ''' Handles the reserved characters ; and ,
     ''' </summary>
-    '''<param name="Str_Renamed"></param>
+    '''<param name="text"></param>
     ''' <returns></returns>
     ''' <remarks>Not usd at this time, no support for ; or , characters</remarks>
-    Private Function UnEscapeCharacters(ByRef Str_Renamed As String) As String
+    Private Function UnEscapeCharacters(ByRef text As String) As String
         ' Turns "\;" back into ";" and "\," back into ",". Other backslashes are left alone.
-        Return Replace(Replace(Str_Renamed, "\;", ";"), "\,", ",")
+        Return Replace(Replace(text, "\;", ";"), "\,", ",")
     End Function
 
 #End Region

@@ -123,7 +123,7 @@ Partial Public Class CVCard
     End Function
 
     Private Function FixEncodingMarks(ByVal vcardFileName As String, ByVal myEncoding As System.Text.Encoding) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrHandler
 
         Dim line As String
         Dim iThisLine As Integer = 2
@@ -180,7 +180,7 @@ Partial Public Class CVCard
         End If
 
         Exit Function
-Err_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error occurred at " & iThisLine & ".  Reason: " & Err.Description, , "VCardConverterFixEncodingMarks")
         ' On any error the caller gets the original file name back, so processing continues with
         ' the file as it was.
@@ -188,7 +188,7 @@ Err_Renamed:
     End Function
 
     Private Function ReadFile(ByRef myFile As StreamReader, ByRef olImportFolder As Outlook.MAPIFolder) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrHandler
         ReadFile = False
 
         Dim line As String
@@ -344,7 +344,7 @@ Err_Renamed:
         Exit Function
 ' Reached on any error in the card. The function returns False, and lines after the failure stay
 ' unread until the caller loops again.
-Err_Renamed:
+ErrHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "VCardConverter.ReadFile")
         YSUtil_MsgBox("Error occurred processing " & oContact.FirstName & " " & oContact.LastName & "; " & oContact.CompanyName, vbOKOnly, "")
     End Function
@@ -353,7 +353,7 @@ Err_Renamed:
     ''' The counters are not reset here, so totals add to whatever the fields already hold.
     ''' </summary>
     Private Function ImportCSVToOutlookContacts(ByVal dtContacts As DataTable, ByRef olImportFolder As Outlook.MAPIFolder) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo ErrHandler
 
         Dim existingContact As Outlook.ContactItem = Nothing
         Dim updateExistingContact As Boolean
@@ -428,7 +428,7 @@ Err_Renamed:
         ' Reached only when every row is done. Any error ends the loop and returns False, leaving
         ' the rows already saved in place.
         Return True
-Err_Renamed:
+ErrHandler:
         ' iThisLine is the last step marker passed and shows how far the failing row got.
         WriteToLog("ImportCSVToOutlookContacts", "Error occurred. lastLineNumber = " & iThisLine & " Reason: " & Err.Description)
         YSUtil_MsgBox("Error occurred. lastLineNumber = " & iThisLine & " Reason: " & Err.Description, vbOKOnly, "VCardConverter.ImportCSVToOutlookContacts")

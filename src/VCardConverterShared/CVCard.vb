@@ -52,7 +52,7 @@ Partial Public Class CVCard
 	Private Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
 #End Region
 
-	Private Sub Class_Initialize_Renamed()
+	Private Sub Class_Initialize()
 		m_fullPathName = YSUtil_GetAppDataFolder(False) & "MergeReports.txt"
 		' CreateObject throws if SSOutlook.SSMapiUtils is not registered, which makes the
 		' constructor fail.
@@ -61,10 +61,10 @@ Partial Public Class CVCard
 
 	Public Sub New()
 		MyBase.New()
-		Class_Initialize_Renamed()
+		Class_Initialize()
 	End Sub
 
-	Private Sub Class_Terminate_Renamed()
+	Private Sub Class_Terminate()
 		m_olNamespace = Nothing
 		m_olApp = Nothing
 		m_utils = Nothing
