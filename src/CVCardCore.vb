@@ -73,7 +73,6 @@ Public Class CVCardConverter
 
     Function YSStartup(ByRef Engine As Object) As Integer Implements IModuleAPI.YSStartup
         On Error GoTo ErrHandler
-Startup:
         ' Only the first engine passed in is kept. Later calls do not replace it.
         If m_engine Is Nothing Then
             m_engine = CType(Engine, IEngineAPI)
@@ -89,7 +88,6 @@ ErrHandler:
 
     Function YSShutdown() As Integer Implements IModuleAPI.YSShutdown
         On Error GoTo ErrHandler
-Shutdown:
         ' CreateObject resolves the ProgID at run time. If it fails, the handler runs and the
         ' log entry and reference releases below are skipped.
         Dim clsMAPI As MAPIUtils = CreateObject("SSOutlook.SSMAPIUtils")
@@ -108,7 +106,6 @@ ErrHandler:
     Function YSSendMessage(ByRef theMessage As String) As String Implements IModuleAPI.YSSendMessage
         On Error GoTo ErrHandler
         YSSendMessage = ""
-SendMessage:
         Dim strKeystroke As String
         Dim oldHotKey As HookLibrary.KeyStroke
         If theMessage = "RefreshHotkey" Then
@@ -154,7 +151,6 @@ ErrHandler:
 
     Function YSExplorerOpen(ByVal explorer As Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerOpen
         On Error GoTo ErrHandler
-ExplorerOpen:
         ' Language strings are reloaded on every explorer open, before any button or message
         ' uses them.
         YSUtil_LoadLanguageStrings(m_langStrings, m_section)
