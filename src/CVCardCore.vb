@@ -242,7 +242,7 @@ ErrHandler:
             explorer = m_engine.olApp.ActiveExplorer()
             ' An empty current folder shows message 53 and stops before the selection is read.
             If explorer.CurrentFolder.Items.Count() = 0 Then
-                MsgBox(YSUtil_GetHelpForControl(m_langStrings, CType(53, String)), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
+                MsgBox(YSUtil_GetHelpForControl(m_langStrings, 53), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
             Else
                 ' These step markers only feed the error message, to show how far the export
                 ' got before failing.
@@ -251,11 +251,11 @@ ErrHandler:
                 lngLineStep = 4
                 ' An empty selection in a non-empty folder shows the same message 53.
                 If selection.Count() = 0 Then
-                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, CType(53, String)), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
+                    MsgBox(YSUtil_GetHelpForControl(m_langStrings, 53), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
                 Else
                     Dim fdExportFolder As New System.Windows.Forms.FolderBrowserDialog
                     With fdExportFolder
-                        .Description = YSUtil_GetHelpForControl(m_langStrings, CType(9, String))
+                        .Description = YSUtil_GetHelpForControl(m_langStrings, 9)
                         .SelectedPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.MyDocuments)
                         .ShowNewFolderButton = True
                     End With
@@ -289,7 +289,7 @@ ErrHandler:
                         Next i
                         clsVCard = Nothing
                         ' The summary is built as string 29, the count, then string 30.
-                        MsgBox(YSUtil_GetHelpForControl(m_langStrings, CType(29, String)) & " " & j & " " & YSUtil_GetHelpForControl(m_langStrings, CType(30, String)), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
+                        MsgBox(YSUtil_GetHelpForControl(m_langStrings, 29) & " " & j & " " & YSUtil_GetHelpForControl(m_langStrings, 30), MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, m_strButtonTitle)
                         ' Forcing a collection after the loop lets the runtime wrappers for
                         ' the Outlook items touched here be released sooner.
                         GC.Collect()

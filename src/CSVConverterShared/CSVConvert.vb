@@ -161,10 +161,10 @@ Public Class CSVConvert
             If Len(contact.BusinessAddress) > 0 Then
 
                 'BusinessAddressPostOfficeBox()
-                drContacts("Business Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressPostOfficeBox))) & Chr(34)
+                drContacts("Business Address PO Box") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.BusinessAddressPostOfficeBox)) & Chr(34)
 
                 'BusinessAddressStreet()
-                drContacts("Business Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.BusinessAddressStreet))) & Chr(34)
+                drContacts("Business Street") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.BusinessAddressStreet)) & Chr(34)
 
                 'BusinessAddressCity()
                 drContacts("Business City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.BusinessAddressCity)) & Chr(34)
@@ -194,10 +194,10 @@ Public Class CSVConvert
             If Len(contact.HomeAddress) > 0 Then
 
                 'HomeAddressPostOfficeBox()
-                drContacts("Home Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressPostOfficeBox))) & Chr(34)
+                drContacts("Home Address PO Box") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.HomeAddressPostOfficeBox)) & Chr(34)
 
                 'HomeAddressStreet()
-                drContacts("Home Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressStreet))) & Chr(34)
+                drContacts("Home Street") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.HomeAddressStreet)) & Chr(34)
 
                 'HomeAddressCity()
                 drContacts("Home City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeAddressCity)) & Chr(34)
@@ -209,7 +209,7 @@ Public Class CSVConvert
                 drContacts("Home Postal Code") = Chr(34) & DoubleQuotes(Convert.ToString(contact.HomeAddressPostalCode)) & Chr(34)
 
                 'HomeAddressCountry()
-                drContacts("Home Country/Region") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.HomeAddressCountry))) & Chr(34)
+                drContacts("Home Country/Region") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.HomeAddressCountry)) & Chr(34)
             Else
                 drContacts("Home Address PO Box") = Chr(34) & Chr(34)
                 drContacts("Home Street") = Chr(34) & Chr(34)
@@ -224,10 +224,10 @@ Public Class CSVConvert
             If Len(contact.OtherAddress) > 0 Then
 
                 'OtherAddressPostOfficeBox()
-                drContacts("Other Address PO Box") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressPostOfficeBox))) & Chr(34)
+                drContacts("Other Address PO Box") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.OtherAddressPostOfficeBox)) & Chr(34)
 
                 'OtherAddressStreet()
-                drContacts("Other Street") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressStreet))) & Chr(34)
+                drContacts("Other Street") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.OtherAddressStreet)) & Chr(34)
 
                 'OtherAddressCity()
                 drContacts("Other City") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherAddressCity)) & Chr(34)
@@ -239,7 +239,7 @@ Public Class CSVConvert
                 drContacts("Other Postal Code") = Chr(34) & DoubleQuotes(Convert.ToString(contact.OtherAddressPostalCode)) & Chr(34)
 
                 'OtherAddressCountry()
-                drContacts("Other Country/Region") = Chr(34) & DoubleQuotes(Convert.ToString(EncodeQuotedEncoding(contact.OtherAddressCountry))) & Chr(34)
+                drContacts("Other Country/Region") = Chr(34) & DoubleQuotes(EncodeQuotedEncoding(contact.OtherAddressCountry)) & Chr(34)
             Else
                 drContacts("Other Address PO Box") = Chr(34) & Chr(34)
                 drContacts("Other Street") = Chr(34) & Chr(34)

@@ -200,9 +200,9 @@ Partial Public Class CVCard
                         lastLineNumber = 14
                         cntct = ExportContactToCSV(objOLContact, cntct)
                         ' Values are joined with plain commas, as returned by the converters.
-                        oOutFile.Write(Convert.ToString(String.Join(",", cntct.ItemArray)) + ControlChars.Lf)
+                        oOutFile.Write(String.Join(",", cntct.ItemArray) + ControlChars.Lf)
                         ' Logs the full row contents for every contact.
-                        WriteToLog("ExportCSVContacts Index = " & ZZ, Convert.ToString(String.Join(",", cntct.ItemArray)) + ControlChars.Lf)
+                        WriteToLog("ExportCSVContacts Index = " & ZZ, String.Join(",", cntct.ItemArray) + ControlChars.Lf)
                         iContactExportCount = iContactExportCount + 1
                         lastLineNumber = 16
                     End If

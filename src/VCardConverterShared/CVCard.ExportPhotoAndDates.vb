@@ -114,7 +114,7 @@ ErrorHandler:
             PhotoFound = False
 
             Do While Not myFileInfo.EndOfStream
-                myLine = CStr(myFileInfo.ReadLine)
+                myLine = myFileInfo.ReadLine
 
                 ' A PHOTO line starts the block, and any later PHOTO line replaces what was
                 ' gathered so far.

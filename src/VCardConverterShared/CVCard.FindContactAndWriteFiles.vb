@@ -261,7 +261,7 @@ Partial Public Class CVCard
 
 		err_handler:
 
-		CYSUtil.YSUtil_MsgBox("Error occurred at line " & z & "; Reason: " & Err.Description, CType(0, MsgBoxResult), "VCardConverter.IsContactPresent")
+		CYSUtil.YSUtil_MsgBox("Error occurred at line " & z & "; Reason: " & Err.Description, 0, "VCardConverter.IsContactPresent")
 
 
 	End Function

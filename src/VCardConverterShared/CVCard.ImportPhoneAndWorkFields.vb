@@ -455,7 +455,7 @@ HandleErr:
         'ADR;TYPE=WORK:;;<street>;<city>;<region>;<postal code>;
         'END:VCARD
 
-        vCardVersion = CInt(GetSetting(YSUtil_GetAppTitle(), "VCardConverter", "OlderVersionWanted", CStr(0)))
+        vCardVersion = CInt(GetSetting(YSUtil_GetAppTitle(), "VCardConverter", "OlderVersionWanted", "0"))
         ' The saved setting defaults to 0 when absent. 0 selects 3.0 and any other number selects
         ' 2.1. A non-numeric value makes CInt fail and ends in HandleErr.
         If vCardVersion <> 0 Then
