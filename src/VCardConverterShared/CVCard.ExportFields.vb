@@ -221,8 +221,6 @@ Private Function ExportTEL(ByRef contact As Object) As String
 
     Dim RetVal As String
     Dim FoundOne As Boolean
-    Dim MsgStr As String
-    Dim ProcName As String
 
     FoundOne = False
     RetVal = ""
@@ -235,14 +233,10 @@ Private Function ExportTEL(ByRef contact As Object) As String
     End If
     If Len(contact.Business2TelephoneNumber) > 0 Then
         If FoundOne Then
-            ProcName = "ExportTEL"
-            MsgStr = "Business2TelephoneNumber:  " & Len(contact.Business2TelephoneNumber)
-            WriteToLog(ProcName, MsgStr)
+            WriteToLog("ExportTEL", "Business2TelephoneNumber:  " & Len(contact.Business2TelephoneNumber))
             RetVal = RetVal & vbCrLf & "TEL;WORK;VOICE:" & contact.Business2TelephoneNumber
         Else
-            ProcName = "ExportTEL"
-            MsgStr = " Business2TelephoneNumber(Else)" & Len(contact.Business2TelephoneNumber)
-            WriteToLog(ProcName, MsgStr)
+            WriteToLog("ExportTEL", " Business2TelephoneNumber(Else)" & Len(contact.Business2TelephoneNumber))
             RetVal = RetVal & "TEL;WORK;VOICE:" & contact.Business2TelephoneNumber
             FoundOne = True
         End If
@@ -286,14 +280,10 @@ Private Function ExportTEL(ByRef contact As Object) As String
 
     If Len(contact.OtherTelephoneNumber) > 0 Then
         If FoundOne Then
-            ProcName = "ExportTEL"
-            MsgStr = "OtherTelephoneNumber :" & Len(contact.OtherTelephoneNumber)
-            WriteToLog(ProcName, MsgStr)
+            WriteToLog("ExportTEL", "OtherTelephoneNumber :" & Len(contact.OtherTelephoneNumber))
             RetVal = RetVal & vbCrLf & "TEL;VOICE:" & contact.OtherTelephoneNumber
         Else
-            ProcName = "ExportTEL"
-            MsgStr = "OtherTelephoneNumber (Else):" & Len(contact.OtherTelephoneNumber)
-            WriteToLog(ProcName, MsgStr)
+            WriteToLog("ExportTEL", "OtherTelephoneNumber (Else):" & Len(contact.OtherTelephoneNumber))
             RetVal = RetVal & "TEL;VOICE:" & contact.OtherTelephoneNumber
             FoundOne = True
         End If
@@ -304,8 +294,7 @@ Private Function ExportTEL(ByRef contact As Object) As String
     Exit Function
 
 LocalError:
-    MsgStr = "Error occurred.  Reason: " & Err.Description
-    YSUtil_MsgBox(MsgStr, vbOK, "VCardConverter.ExportTEL")
+    YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOK, "VCardConverter.ExportTEL")
     YSUtil_MsgBox("Error after processing: " & RetVal & " for " & contact.FullNameAndCompany, vbOK, "VCardConverter.ExportTEL")
     Exit Function
 

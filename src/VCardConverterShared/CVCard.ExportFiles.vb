@@ -50,7 +50,6 @@ Partial Public Class CVCard
         Dim objOLContact As Object
         Dim ZZ As Integer
         Dim oOutFile As System.IO.StreamWriter = Nothing
-        Dim oEncoding As Text.Encoding
         Dim objVCardX As ElnetoRegistration.CActivation
         Dim iTrialCounter As Integer
         Dim iContactExportCount As Integer = 0
@@ -71,11 +70,10 @@ Partial Public Class CVCard
                 End If
             End If
 
-            ' On .NET Framework this is the system ANSI code page, not UTF-8.
-            oEncoding = System.Text.Encoding.Default
             ' Always Contacts.vcf, replaced on every run. The overwrite setting used for CSV is
-            ' not consulted here.
-            oOutFile = New System.IO.StreamWriter(winFolder & "\Contacts.vcf", append:=False, encoding:=oEncoding)
+            ' not consulted here. On .NET Framework Encoding.Default is the system ANSI code page,
+            ' not UTF-8.
+            oOutFile = New System.IO.StreamWriter(winFolder & "\Contacts.vcf", append:=False, encoding:=System.Text.Encoding.Default)
 
             ' Outlook collections are 1-based.
             For ZZ = 1 To oContacts.Count
@@ -138,7 +136,6 @@ Partial Public Class CVCard
 
         Dim cntct As DataRow
         Dim oOutFile As System.IO.StreamWriter = Nothing
-        Dim oEncoding As System.Text.Encoding
 
         Try
 
@@ -175,8 +172,7 @@ Partial Public Class CVCard
 
             lastLineNumber = 6
 
-            oEncoding = System.Text.Encoding.Default
-            oOutFile = New System.IO.StreamWriter(winFolder & "\" & fileName & ".csv", append:=False, encoding:=oEncoding)
+            oOutFile = New System.IO.StreamWriter(winFolder & "\" & fileName & ".csv", append:=False, encoding:=System.Text.Encoding.Default)
             ' The header ends with CR LF, while each data row below ends with a bare LF.
             oOutFile.Write(CSVConverterShared.CSVConvert.ExportHeadersToCSV() & vbCrLf)
 

@@ -291,18 +291,9 @@ Partial Public Class CVCard
 	Private Function WriteToVCFFile(ByRef fullPathName As String, _
 									ByRef Content As String) As Boolean
 		On Error GoTo err_handler
-		Dim retval As Boolean
-		retval = False
-
 		Dim objStrW As System.IO.StreamWriter
 		' On .NET Framework, Encoding.Default is the system ANSI code page.
-		Dim utfEncoding As System.Text.Encoding = System.Text.Encoding.Default
-
-		If My.Computer.FileSystem.FileExists(fullPathName) Then
-			objStrW = New System.IO.StreamWriter(fullPathName, False, utfEncoding)
-		Else
-			objStrW = New System.IO.StreamWriter(fullPathName, False, utfEncoding)
-		End If
+		objStrW = New System.IO.StreamWriter(fullPathName, False, System.Text.Encoding.Default)
 
 		objStrW.WriteLine(Content)
 		objStrW.Close()
@@ -323,16 +314,11 @@ Partial Public Class CVCard
 	Private Function WriteToCSVFile(ByRef fullPathName As String, _
 									ByRef Content As String) As Boolean
 		On Error GoTo err_handler
-		Dim retval As Boolean
-		retval = False
-
 		Dim objStrW As System.IO.StreamWriter
-		Dim utfEncoding As System.Text.Encoding = System.Text.Encoding.Default
-
 		If My.Computer.FileSystem.FileExists(fullPathName) Then
-			objStrW = New System.IO.StreamWriter(fullPathName, True, utfEncoding)
+			objStrW = New System.IO.StreamWriter(fullPathName, True, System.Text.Encoding.Default)
 		Else
-			objStrW = New System.IO.StreamWriter(fullPathName, False, utfEncoding)
+			objStrW = New System.IO.StreamWriter(fullPathName, False, System.Text.Encoding.Default)
 		End If
 
 		objStrW.WriteLine(Content)

@@ -410,8 +410,7 @@ ErrHandler:
 			lLastLineNumber = 6
 			' Encoding.Default is the system ANSI code page. This StreamReader constructor still
 			' switches to UTF-8 or UTF-16 when the file starts with a byte order mark.
-			Dim encd As Encoding = Encoding.Default
-			sr = New StreamReader(csvFile, encd)
+			sr = New StreamReader(csvFile, Encoding.Default)
 
 			lLastLineNumber = 8
 			' In the data branch, parser state and sField carry over from line to line, so a
@@ -518,10 +517,6 @@ ErrHandler:
 									oDR.Item(lIndex) = sField
 									lIndex = lIndex + 1
 									sField = String.Empty
-
-									If lIndex = Contact_Member.Email1DisplayName Then
-										Dim test As Int16 = Contact_Member.CompanyMainTelephoneNumber
-									End If
 
 									If lIndex > oDT.Columns.Count - 1 Then
 										lIndex = 0
