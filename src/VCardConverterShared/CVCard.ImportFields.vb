@@ -73,48 +73,48 @@ Partial Public Class CVCard
                         With oContact
                             ' Only the street is unescaped; the other fields are stored as they
                             ' arrive.
-                            If UBound(varData) >= 2 Then
+                            If UBound(varData) >= ADR_STREET Then
                                 '=========================================================
                                 '   This notes the inconsistent way Apple uses escape
                                 '   chars. Apple doesn't seem to encode ";" while MS does.
                                 '=========================================================
-                                .BusinessAddressStreet = UnEscapeCharacters(varData(2))
+                                .BusinessAddressStreet = UnEscapeCharacters(varData(ADR_STREET))
                             End If
-                            If UBound(varData) >= 3 Then .BusinessAddressCity = varData(3)
-                            If UBound(varData) >= 6 Then .BusinessAddressCountry = varData(6)
-                            If UBound(varData) >= 5 Then .BusinessAddressPostalCode = varData(5)
-                            If UBound(varData) >= 4 Then .BusinessAddressState = varData(4)
-                            If UBound(varData) >= 0 Then .BusinessAddressPostOfficeBox = varData(0)
+                            If UBound(varData) >= ADR_CITY Then .BusinessAddressCity = varData(ADR_CITY)
+                            If UBound(varData) >= ADR_COUNTRY Then .BusinessAddressCountry = varData(ADR_COUNTRY)
+                            If UBound(varData) >= ADR_POSTAL_CODE Then .BusinessAddressPostalCode = varData(ADR_POSTAL_CODE)
+                            If UBound(varData) >= ADR_STATE Then .BusinessAddressState = varData(ADR_STATE)
+                            If UBound(varData) >= ADR_PO_BOX Then .BusinessAddressPostOfficeBox = varData(ADR_PO_BOX)
                         End With
                     Case "HOME"
                         With oContact
-                            If UBound(varData) >= 2 Then
+                            If UBound(varData) >= ADR_STREET Then
                                 '=========================================================
                                 '   This notes the inconsistent way Apple uses escape
                                 '   chars. Apple doesn't seem to encode ";" while MS does.
                                 '=========================================================
-                                .HomeAddressStreet = UnEscapeCharacters(varData(2))
+                                .HomeAddressStreet = UnEscapeCharacters(varData(ADR_STREET))
                             End If
-                            If UBound(varData) >= 3 Then .HomeAddressCity = varData(3)
-                            If UBound(varData) >= 6 Then .HomeAddressCountry = varData(6)
-                            If UBound(varData) >= 5 Then .HomeAddressPostalCode = varData(5)
-                            If UBound(varData) >= 4 Then .HomeAddressState = varData(4)
-                            If UBound(varData) >= 0 Then .HomeAddressPostOfficeBox = varData(0)
+                            If UBound(varData) >= ADR_CITY Then .HomeAddressCity = varData(ADR_CITY)
+                            If UBound(varData) >= ADR_COUNTRY Then .HomeAddressCountry = varData(ADR_COUNTRY)
+                            If UBound(varData) >= ADR_POSTAL_CODE Then .HomeAddressPostalCode = varData(ADR_POSTAL_CODE)
+                            If UBound(varData) >= ADR_STATE Then .HomeAddressState = varData(ADR_STATE)
+                            If UBound(varData) >= ADR_PO_BOX Then .HomeAddressPostOfficeBox = varData(ADR_PO_BOX)
                         End With
                     Case "POSTAL"
                         With oContact
-                            If UBound(varData) >= 2 Then
+                            If UBound(varData) >= ADR_STREET Then
                                 '=========================================================
                                 '   This notes the inconsistent way Apple uses escape
                                 '   chars. Apple doesn't seem to encode ";" while MS does.
                                 '=========================================================
-                                .MailingAddressStreet = UnEscapeCharacters(varData(2))
+                                .MailingAddressStreet = UnEscapeCharacters(varData(ADR_STREET))
                             End If
-                            If UBound(varData) >= 3 Then .MailingAddressCity = varData(3)
-                            If UBound(varData) >= 6 Then .MailingAddressCountry = varData(6)
-                            If UBound(varData) >= 5 Then .MailingAddressPostalCode = varData(5)
-                            If UBound(varData) >= 4 Then .MailingAddressState = varData(4)
-                            If UBound(varData) >= 0 Then .MailingAddressPostOfficeBox = varData(0)
+                            If UBound(varData) >= ADR_CITY Then .MailingAddressCity = varData(ADR_CITY)
+                            If UBound(varData) >= ADR_COUNTRY Then .MailingAddressCountry = varData(ADR_COUNTRY)
+                            If UBound(varData) >= ADR_POSTAL_CODE Then .MailingAddressPostalCode = varData(ADR_POSTAL_CODE)
+                            If UBound(varData) >= ADR_STATE Then .MailingAddressState = varData(ADR_STATE)
+                            If UBound(varData) >= ADR_PO_BOX Then .MailingAddressPostOfficeBox = varData(ADR_PO_BOX)
                         End With
                     ' INTL sets nothing. Unknown types, such as PARCEL or an empty type, are
                     ' treated as business, unless the line also names WORK, HOME or POSTAL, as
@@ -123,18 +123,18 @@ Partial Public Class CVCard
                     Case Else
                         If bNamedType Then Exit Select
                         With oContact
-                            If UBound(varData) >= 2 Then
+                            If UBound(varData) >= ADR_STREET Then
                                 '=========================================================
                                 '   This notes the inconsistent way Apple uses escape
                                 '   chars. Apple doesn't seem to encode ";" while MS does.
                                 '=========================================================
-                                .BusinessAddressStreet = UnEscapeCharacters(varData(2))
+                                .BusinessAddressStreet = UnEscapeCharacters(varData(ADR_STREET))
                             End If
-                            If UBound(varData) >= 3 Then .BusinessAddressCity = varData(3)
-                            If UBound(varData) >= 6 Then .BusinessAddressCountry = varData(6)
-                            If UBound(varData) >= 5 Then .BusinessAddressPostalCode = varData(5)
-                            If UBound(varData) >= 4 Then .BusinessAddressState = varData(4)
-                            If UBound(varData) >= 0 Then .BusinessAddressPostOfficeBox = varData(0)
+                            If UBound(varData) >= ADR_CITY Then .BusinessAddressCity = varData(ADR_CITY)
+                            If UBound(varData) >= ADR_COUNTRY Then .BusinessAddressCountry = varData(ADR_COUNTRY)
+                            If UBound(varData) >= ADR_POSTAL_CODE Then .BusinessAddressPostalCode = varData(ADR_POSTAL_CODE)
+                            If UBound(varData) >= ADR_STATE Then .BusinessAddressState = varData(ADR_STATE)
+                            If UBound(varData) >= ADR_PO_BOX Then .BusinessAddressPostOfficeBox = varData(ADR_PO_BOX)
                         End With
                 End Select
             Next
@@ -430,19 +430,19 @@ HandleError:
                 varData = Split(strData, ";")
             i = 6
 
-                If UBound(varData) >= 0 Then oContact.LastName = UnEscapeCharacters(varData(0))
+                If UBound(varData) >= N_FAMILY_NAME Then oContact.LastName = UnEscapeCharacters(varData(N_FAMILY_NAME))
             i = 8
 
-                If UBound(varData) >= 1 Then oContact.FirstName = UnEscapeCharacters(varData(1))
+                If UBound(varData) >= N_GIVEN_NAME Then oContact.FirstName = UnEscapeCharacters(varData(N_GIVEN_NAME))
             i = 10
 
-                If UBound(varData) >= 2 Then oContact.MiddleName = UnEscapeCharacters(varData(2))
+                If UBound(varData) >= N_ADDITIONAL_NAME Then oContact.MiddleName = UnEscapeCharacters(varData(N_ADDITIONAL_NAME))
             i = 12
 
-                If UBound(varData) >= 4 Then oContact.Suffix = UnEscapeCharacters(varData(4))
+                If UBound(varData) >= N_HONORIFIC_SUFFIX Then oContact.Suffix = UnEscapeCharacters(varData(N_HONORIFIC_SUFFIX))
             i = 14
 
-                If UBound(varData) >= 3 Then oContact.title = UnEscapeCharacters(varData(3))
+                If UBound(varData) >= N_HONORIFIC_PREFIX Then oContact.title = UnEscapeCharacters(varData(N_HONORIFIC_PREFIX))
         End If
         Exit Sub
 HandleError:
