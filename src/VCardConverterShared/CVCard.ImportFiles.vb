@@ -192,7 +192,6 @@ ErrHandler:
         ReadFile = False
 
         Dim line As String
-        Dim uppercaseLine As String
         Dim existingContact As Outlook.ContactItem = Nothing
         ' The item is created in the folder before any property is read. It is saved only when
         ' END:VCARD is reached.
@@ -214,18 +213,16 @@ ErrHandler:
             line = line.Trim
             line = line.Replace(vbCr, "")
             line = line.Replace(vbLf, "")
-            ' uppercaseLine holds the line with its case unchanged. Only the Like tests below are
-            ' made case-insensitive by Option Compare Text.
-            uppercaseLine = line
+            ' The Like tests below ignore case under Option Compare Text.
 
             ' A BEGIN:VCARD inside a card recurses. The inner card creates and saves its own
             ' contact, and this card then keeps reading.
-            If uppercaseLine Like "BEGIN:VCARD" Then
+            If line Like "BEGIN:VCARD" Then
                 'We are nested.  This must be the signature for a nested business card.
                 ReadFile(myFile, olImportFolder)
                 'Signature is next
 
-            ElseIf uppercaseLine Like "END:VCARD" Then
+            ElseIf line Like "END:VCARD" Then
                 Dim sCntct As Redemption.SafeContactItem
                 sCntct = CreateObject("SSOutlook.SSSafeContactItem")
                 sCntct.Item = oContact
@@ -257,87 +254,87 @@ ErrHandler:
                 oContact = Nothing
                 Exit Function
 
-            ElseIf BeginsWith("VERSION:", uppercaseLine) Then
+            ElseIf BeginsWith("VERSION:", line) Then
                 'We will assume that all conversions are VCARD conversions.
 
 
-            ElseIf BeginsWith("NICKNAME", uppercaseLine) Then
-                ImportNickName(uppercaseLine, oContact)
+            ElseIf BeginsWith("NICKNAME", line) Then
+                ImportNickName(line, oContact)
 
-            ElseIf BeginsWith("NOTE", uppercaseLine) Then
+            ElseIf BeginsWith("NOTE", line) Then
                 Dim noteStr As String = ""
 
                 'NOTE may be wrapped as the collection of textual information gets long.  
                 'Looks like it is wrapped with '=' before the line break.  May also contain 'Thumbprint etc.
-                While uppercaseLine.EndsWith("=")
-                    noteStr = noteStr & uppercaseLine
+                While line.EndsWith("=")
+                    noteStr = noteStr & line
                     'CHop off the last character
                     noteStr = noteStr.Substring(0, noteStr.Length - 1)
                     ' At the end of the file there is no further line to add.
-                    uppercaseLine = If(myFile.ReadLine(), "")
+                    line = If(myFile.ReadLine(), "")
                 End While
 
                 'concat last line to noteStr
                 If noteStr <> "" Then
-                    uppercaseLine = noteStr & uppercaseLine
+                    line = noteStr & line
                 End If
 
-                ImportNote(uppercaseLine, oContact)
+                ImportNote(line, oContact)
 
-            ElseIf BeginsWith("N:", uppercaseLine) Or BeginsWith("N;", uppercaseLine) Then
-                ImportN(uppercaseLine, oContact)
+            ElseIf BeginsWith("N:", line) Or BeginsWith("N;", line) Then
+                ImportN(line, oContact)
 
-            ElseIf BeginsWith("FN", uppercaseLine) Then
-                ImportFN(uppercaseLine, oContact)
+            ElseIf BeginsWith("FN", line) Then
+                ImportFN(line, oContact)
 
-            ElseIf BeginsWith("ORG", uppercaseLine) Then
-                ImportOrg(uppercaseLine, oContact)
+            ElseIf BeginsWith("ORG", line) Then
+                ImportOrg(line, oContact)
 
-            ElseIf BeginsWith("TITLE", uppercaseLine) Then
-                ImportTitle(uppercaseLine, oContact)
+            ElseIf BeginsWith("TITLE", line) Then
+                ImportTitle(line, oContact)
 
-            ElseIf BeginsWith("TEL", uppercaseLine) Then
-                ImportTEL(uppercaseLine, oContact)
+            ElseIf BeginsWith("TEL", line) Then
+                ImportTEL(line, oContact)
 
-            ElseIf BeginsWith("ROLE", uppercaseLine) Then
-                ImportRole(uppercaseLine, oContact)
+            ElseIf BeginsWith("ROLE", line) Then
+                ImportRole(line, oContact)
 
-            ElseIf BeginsWith("EMAIL", uppercaseLine) Then
-                ImportEmail(uppercaseLine, oContact)
+            ElseIf BeginsWith("EMAIL", line) Then
+                ImportEmail(line, oContact)
 
-            ElseIf BeginsWith("BDAY", uppercaseLine) Then
-                ImportBDay(uppercaseLine, oContact)
+            ElseIf BeginsWith("BDAY", line) Then
+                ImportBDay(line, oContact)
 
-            ElseIf BeginsWith("ANNIVERSARY", uppercaseLine) Or
-                BeginsWith("X-WAB-WEDDING_ANNIVERSARY", uppercaseLine) Then
-                ImportAnniversary(uppercaseLine, oContact)
+            ElseIf BeginsWith("ANNIVERSARY", line) Or
+                BeginsWith("X-WAB-WEDDING_ANNIVERSARY", line) Then
+                ImportAnniversary(line, oContact)
 
-            ElseIf BeginsWith("X-SPOUSE", uppercaseLine) Or
-                BeginsWith("X-WAB-SPOUSE_NAME", uppercaseLine) Then
-                ImportSpouse(uppercaseLine, oContact)
+            ElseIf BeginsWith("X-SPOUSE", line) Or
+                BeginsWith("X-WAB-SPOUSE_NAME", line) Then
+                ImportSpouse(line, oContact)
 
-            ElseIf BeginsWith("URL", uppercaseLine) Then
-                ImportURL(uppercaseLine, oContact)
+            ElseIf BeginsWith("URL", line) Then
+                ImportURL(line, oContact)
 
-            ElseIf BeginsWith("ADR", uppercaseLine) Then
-                ImportAdr(uppercaseLine, oContact)
+            ElseIf BeginsWith("ADR", line) Then
+                ImportAdr(line, oContact)
 
-            ElseIf BeginsWith("CATEGORIES", uppercaseLine) Then
-                ImportCategories(uppercaseLine, oContact)
+            ElseIf BeginsWith("CATEGORIES", line) Then
+                ImportCategories(line, oContact)
 
-            ElseIf BeginsWith("PHOTO", uppercaseLine) Then
+            ElseIf BeginsWith("PHOTO", line) Then
                 ' Only PHOTO is given the reader, so only it can consume further lines from here.
-                ImportPhoto(myFile, uppercaseLine, oContact)
+                ImportPhoto(myFile, line, oContact)
 
-            ElseIf BeginsWith("X-SKYPE-PSTNNUMBER", uppercaseLine) Then
-                ImportSkypeNumber(uppercaseLine, oContact)
+            ElseIf BeginsWith("X-SKYPE-PSTNNUMBER", line) Then
+                ImportSkypeNumber(line, oContact)
 
-            ElseIf BeginsWith("X-SKYPE-DISPLAYNAME", uppercaseLine) Then
-                ImportSkypeDisplayName(uppercaseLine, oContact)
+            ElseIf BeginsWith("X-SKYPE-DISPLAYNAME", line) Then
+                ImportSkypeDisplayName(line, oContact)
 
             Else
                 ' Unrecognised properties are logged and dropped, not imported.
-                WriteToLog("ReadFile", "Unknown element: " & uppercaseLine)
+                WriteToLog("ReadFile", "Unknown element: " & line)
             End If
 
         End While
