@@ -30,14 +30,14 @@ Partial Public Class CVCard
 
 		Dim j As Integer
 		Dim objRow As Object = Nothing
-		Dim rowSS As String
+		Dim entryIDText As String
 		Dim FirstNameFound As Boolean
 		Dim LastNameFound As Boolean
 		Dim CompanyNameFound As Boolean
 		Dim FileAsFound As Boolean
 		Dim FoundAndMatched As Boolean
 		Dim FileAsMatch As Boolean
-		Dim bt As Boolean
+		Dim rowFound As Boolean
 		Dim cn As Boolean
 		Dim Email1Addr As Boolean
 		Dim EntryID As Object
@@ -50,29 +50,29 @@ Partial Public Class CVCard
 		Dim LastNameName As Integer
 		Dim CompanyNameName As Integer
 		Dim FileAsName As Integer
-		Dim Email1AddressName As Integer
+		Dim EntryIDName As Integer
 
 		Dim FullNameName As Integer
 		Dim FullName As String
 
 		On Error GoTo err_handler
 
-		' z records the last step reached, and err_handler shows it. After an error the function
-		' returns False.
-		Dim z As Integer = 2
+		' lastLineNumber records the last step reached, and err_handler shows it. After an error
+		' the function returns False.
+		Dim lastLineNumber As Integer = 2
 
 		FoundAndMatched = False
 		EntryID = Nothing
 		outItems = inFolder.Items
-		z = 4
+		lastLineNumber = 4
 		' An empty folder returns False without building a table.
 		If outItems.Count > 0 Then
 
-			z = 6
+			lastLineNumber = 6
 			MapiTbl = CreateObject("SSOutlook.SSMAPITable")
 			MapiTbl.Item = outItems
 
-			z = 8
+			lastLineNumber = 8
 			FirstNameName = &H3A06001E
 			LastNameName = &H3A11001E
 			CompanyNameName = &H3A16001E
@@ -82,17 +82,17 @@ Partial Public Class CVCard
 			' The low 16 bits of a MAPI property tag give its type. Or 30 sets them to &H1E, a
 			' string, on the named-property ID.
 			FileAsName = lookForContact.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", &H8005) Or 30
-			Email1AddressName = &HFFF0102
+			EntryIDName = &HFFF0102
 
-			z = 10
+			lastLineNumber = 10
 			fil = MapiTbl.Filter
 			fil.Clear()
-			z = 12
+			lastLineNumber = 12
 			' The restriction is an OR, so a row that matches any one non-empty field is returned
 			' as a candidate.
 			fil_or = fil.SetKind(Redemption.RestrictionKind.RES_OR)
 			Dim foundSomething As Boolean = False
-			z = 14
+			lastLineNumber = 14
 			If lookForContact.LastName <> "" Then
 				fil_content = fil_or.Add(RestrictionKind.RES_CONTENT)
 				fil_content.ulFuzzyLevel = ContentFuzzyLevel.FL_IGNORECASE
@@ -100,7 +100,7 @@ Partial Public Class CVCard
 				fil_content.lpProp = lookForContact.LastName
 				foundSomething = True
 			End If
-			z = 16
+			lastLineNumber = 16
 			If lookForContact.FirstName <> "" Then
 				fil_content2 = fil_or.Add(RestrictionKind.RES_CONTENT)
 				fil_content2.ulFuzzyLevel = ContentFuzzyLevel.FL_LOOSE
@@ -108,7 +108,7 @@ Partial Public Class CVCard
 				fil_content2.lpProp = lookForContact.FirstName
 				foundSomething = True
 			End If
-			z = 18
+			lastLineNumber = 18
 			If lookForContact.CompanyName <> "" Then
 				fil_content3 = fil_or.Add(Redemption.RestrictionKind.RES_CONTENT)
 				fil_content3.ulFuzzyLevel = ContentFuzzyLevel.FL_LOOSE
@@ -116,7 +116,7 @@ Partial Public Class CVCard
 				fil_content3.lpProp = lookForContact.CompanyName
 				foundSomething = True
 			End If
-			z = 20
+			lastLineNumber = 20
 			If lookForContact.FileAs <> "" Then
 				fil_content4 = fil_or.Add(Redemption.RestrictionKind.RES_CONTENT)
 				fil_content4.ulFuzzyLevel = ContentFuzzyLevel.FL_LOOSE
@@ -125,20 +125,20 @@ Partial Public Class CVCard
 				foundSomething = True
 			End If
 
-			z = 22
+			lastLineNumber = 22
 			' The column order fixes the indices read back from GetRow: 0 last, 1 first, 2
 			' company, 3 FileAs, and 4 is used as the entry ID.
 			aProps(0) = LastNameName
 			aProps(1) = FirstNameName
 			aProps(2) = CompanyNameName
 			aProps(3) = FileAsName
-			aProps(4) = Email1AddressName
+			aProps(4) = EntryIDName
 
-			z = 24
+			lastLineNumber = 24
 			MapiTbl.Columns = aProps.Clone()
 
 
-			z = 26
+			lastLineNumber = 26
 			Call WriteToLog("IsContactPresent", "LookFor FirstName: " & lookForContact.FirstName)
 			Call WriteToLog("IsContactPresent", "LookFor LastName: " & lookForContact.LastName)
 			Call WriteToLog("IsContactPresent", "LookFor FileAs: " & lookForContact.FileAs)
@@ -146,57 +146,57 @@ Partial Public Class CVCard
 			Call WriteToLog("IsContactPresent", "LookFor FullName: " & lookForContact.FullName)
 			Call WriteToLog("IsContactPresent", "LookFor Email1Address: " & lookForContact.Email1Address)
 
-			z = 28
+			lastLineNumber = 28
 
 			' When all four lookup fields are empty, no search runs and False is returned.
 			If foundSomething Then
 
-				bt = fil.FindFirst(True)
-				Do While bt
-					z = 30
-					Dim j2 As Object = MapiTbl.GetRow
+				rowFound = fil.FindFirst(True)
+				Do While rowFound
+					lastLineNumber = 30
+					Dim row As Object = MapiTbl.GetRow
 
 					' Decide whether to continue looking and when we found match
-					z = 32
+					lastLineNumber = 32
 					LastNameFound = False
 					FirstNameFound = False
 					CompanyNameFound = False
 
 					' A column the row lacks comes back as an error value. It is skipped instead
 					' of being compared.
-					If TypeName(j2(0)) <> "Error" Then
+					If TypeName(row(0)) <> "Error" Then
 						If lookForContact.LastName <> "" Then
 							' Option Compare Text makes this equality case-insensitive. The filter
 							' only narrows the candidates, so each row is checked again here for
 							' full-value equality.
-							If j2(0) = lookForContact.LastName Then
-								Call WriteToLog("IsContactPresent", "LastName matched: " & lookForContact.LastName & " and " & j2(0))
+							If row(0) = lookForContact.LastName Then
+								Call WriteToLog("IsContactPresent", "LastName matched: " & lookForContact.LastName & " and " & row(0))
 								LastNameFound = True
 							End If
 						End If
 					End If
-					If TypeName(j2(1)) <> "Error" Then
+					If TypeName(row(1)) <> "Error" Then
 						If lookForContact.FirstName <> "" Then
-							If j2(1) = lookForContact.FirstName Then
-								Call WriteToLog("IsContactPresent", "FirstName matched: " & lookForContact.FirstName & " and " & j2(1))
+							If row(1) = lookForContact.FirstName Then
+								Call WriteToLog("IsContactPresent", "FirstName matched: " & lookForContact.FirstName & " and " & row(1))
 								FirstNameFound = True
 							End If
 						End If
 					End If
-					If TypeName(j2(2)) <> "Error" Then
+					If TypeName(row(2)) <> "Error" Then
 						If lookForContact.CompanyName <> "" Then
-							If j2(2) = lookForContact.CompanyName Then
-								Call WriteToLog("FindContact", "CompanyName matched: " & lookForContact.CompanyName & " and " & j2(2))
+							If row(2) = lookForContact.CompanyName Then
+								Call WriteToLog("FindContact", "CompanyName matched: " & lookForContact.CompanyName & " and " & row(2))
 								CompanyNameFound = True
 							End If
 						End If
 					End If
 
 					FileAsMatch = False
-					If TypeName(j2(3)) <> "Error" Then
+					If TypeName(row(3)) <> "Error" Then
 						If lookForContact.FileAs <> "" Then
-							If j2(3) = lookForContact.FileAs Then
-								Call WriteToLog("FindContact", "FileAs matched: " & lookForContact.FileAs & " and " & j2(3))
+							If row(3) = lookForContact.FileAs Then
+								Call WriteToLog("FindContact", "FileAs matched: " & lookForContact.FileAs & " and " & row(3))
 								FileAsMatch = True
 							End If
 						End If
@@ -204,9 +204,9 @@ Partial Public Class CVCard
 
 					If LastNameFound And FirstNameFound And CompanyNameFound Then
 						FoundAndMatched = True
-						EntryID = j2(4)
-						' Setting bt to False ends the loop at the first accepted row.
-						bt = False
+						EntryID = row(4)
+						' Setting rowFound to False ends the loop at the first accepted row.
+						rowFound = False
 
 					Else
 						' First and last name alone count as a match only when the sought contact
@@ -214,37 +214,37 @@ Partial Public Class CVCard
 						' FileAs match is accepted.
 						If LastNameFound And FirstNameFound And lookForContact.CompanyName = "" Then
 							FoundAndMatched = True
-							EntryID = j2(4)
-							bt = False
+							EntryID = row(4)
+							rowFound = False
 						Else
 							If FileAsMatch Then
 								FoundAndMatched = True
-								EntryID = j2(4)
-								bt = False
+								EntryID = row(4)
+								rowFound = False
 							End If
 						End If
 					End If
 
-					If bt Then
-						z = 38
-						bt = fil.FindNext(True)
+					If rowFound Then
+						lastLineNumber = 38
+						rowFound = fil.FindNext(True)
 					End If
 
 
 				Loop
 
 				If FoundAndMatched Then
-					z = 40
+					lastLineNumber = 40
 					' This turns the binary entry ID into the string form that GetItemFromID
 					' takes.
-					rowSS = m_utils.HrArrayToString(EntryID)
-					z = 42
-					foundContact = m_olNamespace.GetItemFromID(rowSS)
-					z = 46
+					entryIDText = m_utils.HrArrayToString(EntryID)
+					lastLineNumber = 42
+					foundContact = m_olNamespace.GetItemFromID(entryIDText)
+					lastLineNumber = 46
 					Call WriteToLog("FindContact", "Found contact: " & foundContact.FirstName & " " & foundContact.LastName & " [" & foundContact.CompanyName & "]")
 				End If
 
-				z = 50
+				lastLineNumber = 50
 				fil_content = Nothing
 				fil_content2 = Nothing
 				fil_content3 = Nothing
@@ -261,7 +261,7 @@ Partial Public Class CVCard
 
 		err_handler:
 
-		CYSUtil.YSUtil_MsgBox("Error occurred at line " & z & "; Reason: " & Err.Description, 0, "VCardConverter.IsContactPresent")
+		CYSUtil.YSUtil_MsgBox("Error occurred at line " & lastLineNumber & "; Reason: " & Err.Description, 0, "VCardConverter.IsContactPresent")
 
 
 	End Function
