@@ -158,8 +158,8 @@ ErrHandler:
         If enabled Then
             Dim strKeystroke As String
             strKeystroke = GetSetting(YSUtil_GetAppTitle(), m_section, "Keystroke", "F6")
-            Dim oldHotKey As HookLibrary.KeyStroke = YSUtil_ConvertToHotkey(strKeystroke)
-            m_engine.YSAddHotkey(Me, oldHotKey)
+            Dim hotKey As HookLibrary.KeyStroke = YSUtil_ConvertToHotkey(strKeystroke)
+            m_engine.YSAddHotkey(Me, hotKey)
         End If
         ' As in RefreshButton, a missing EnableButton setting defaults to "1", which shows the button.
         enabled = CInt(GetSetting(YSUtil_GetAppTitle(), m_section, "EnableButton", "1"))

@@ -48,7 +48,7 @@ Partial Public Class CVCard
     Private Function ExportVCardContacts(ByRef oContacts As Outlook.Items, ByRef winFolder As String) As Short
 
         Dim objOLContact As Object
-        Dim ZZ As Integer
+        Dim i As Integer
         Dim oOutFile As System.IO.StreamWriter = Nothing
         Dim objVCardX As ElnetoRegistration.CActivation
         Dim iTrialCounter As Integer
@@ -76,10 +76,10 @@ Partial Public Class CVCard
             oOutFile = New System.IO.StreamWriter(winFolder & "\Contacts.vcf", append:=False, encoding:=System.Text.Encoding.Default)
 
             ' Outlook collections are 1-based.
-            For ZZ = 1 To oContacts.Count
+            For i = 1 To oContacts.Count
 
                 objOLContact = CreateObject("SSOutlook.SSSafeContactItem")
-                objOLContact.Item = oContacts.Item(ZZ)
+                objOLContact.Item = oContacts.Item(i)
 
                 ' With Option Compare Text this match ignores case. Distribution lists and other
                 ' item types are skipped.
@@ -99,7 +99,7 @@ Partial Public Class CVCard
 
                 'Next End Trial mode
 
-            Next ZZ
+            Next i
 
         Catch objTrialEx As ElnetoRegistration.CTrialException
             'Do nothing
@@ -123,7 +123,7 @@ Partial Public Class CVCard
     ''' </summary>
     Private Function ExportCSVContacts(ByRef oContacts As Outlook.Items, ByRef winFolder As String) As Short
 
-        Dim ZZ As Integer
+        Dim i As Integer
         Dim objVCardX As ElnetoRegistration.CActivation
         Dim iTrialCounter As Integer
         Dim iContactExportCount As Integer = 0
@@ -159,13 +159,13 @@ Partial Public Class CVCard
 
             If bOverwrite = False Then
                 Dim szFilename As String = String.Empty
-                Dim ldsSuffix As Integer = 0
+                Dim suffix As Integer = 0
                 szFilename = fileName
                 ' Picks the first free name, e.g. with Contacts.csv and Contacts-1.csv present it
                 ' writes Contacts-2.csv.
                 Do While CYSUtil.YSUtil_FileExists(winFolder & "\" & szFilename & ".csv")
-                    ldsSuffix = ldsSuffix + 1
-                    szFilename = fileName & "-" & ldsSuffix
+                    suffix = suffix + 1
+                    szFilename = fileName & "-" & suffix
                 Loop
                 fileName = szFilename
             End If
@@ -182,14 +182,14 @@ Partial Public Class CVCard
 
             lastLineNumber = 8
 
-            For ZZ = 1 To oContacts.Count
+            For i = 1 To oContacts.Count
 
                 lastLineNumber = 10
 
                 With cntct
 
                     objOLContact = CreateObject("SSOutlook.SSSafeContactItem")
-                    objOLContact.Item = oContacts.Item(ZZ)
+                    objOLContact.Item = oContacts.Item(i)
 
                     lastLineNumber = 12
                     If CYSUtil.OutlookTypeName(objOLContact.Item) = "ContactItem" Then
@@ -198,7 +198,7 @@ Partial Public Class CVCard
                         ' Values are joined with plain commas, as returned by the converters.
                         oOutFile.Write(String.Join(",", cntct.ItemArray) + ControlChars.Lf)
                         ' Logs the full row contents for every contact.
-                        WriteToLog("ExportCSVContacts Index = " & ZZ, String.Join(",", cntct.ItemArray) + ControlChars.Lf)
+                        WriteToLog("ExportCSVContacts Index = " & i, String.Join(",", cntct.ItemArray) + ControlChars.Lf)
                         iContactExportCount = iContactExportCount + 1
                         lastLineNumber = 16
                     End If
@@ -214,7 +214,7 @@ Partial Public Class CVCard
                     lastLineNumber = 18
 
                 End With
-            Next ZZ
+            Next i
 
         Catch objTrialEx As ElnetoRegistration.CTrialException
             'Do nothing

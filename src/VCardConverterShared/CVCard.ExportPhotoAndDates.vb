@@ -30,21 +30,21 @@ ErrorHandler:
     Private Function ExportClass(ByRef contact As Object) As String
         On Error GoTo ErrorHandler
 
-        Dim myCertClass As String
+        Dim myClassLine As String
 
         ' The test reads Class, but the value written comes from Sensitivity: normal is PUBLIC,
         ' personal and private are PRIVATE, confidential is CONFIDENTIAL.
         If Len(contact.Class) > 0 Then
-            myCertClass = "CLASS:" & Choose(contact.Sensitivity + 1, "PUBLIC", "PRIVATE", "PRIVATE", "CONFIDENTIAL") & vbCrLf
+            myClassLine = "CLASS:" & Choose(contact.Sensitivity + 1, "PUBLIC", "PRIVATE", "PRIVATE", "CONFIDENTIAL") & vbCrLf
         Else
-            myCertClass = ""
+            myClassLine = ""
         End If
 
-        Return myCertClass
+        Return myClassLine
 
 ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "VCardConverter.ExportClass")
-        YSUtil_MsgBox("Error after processing: " & myCertClass & " for " & contact.FullNameAndCompany, MsgBoxResult.Ok, "VCardConverter.ExportCalss")
+        YSUtil_MsgBox("Error after processing: " & myClassLine & " for " & contact.FullNameAndCompany, MsgBoxResult.Ok, "VCardConverter.ExportCalss")
     End Function
 
     Private Function ExportURL(ByRef contact As Object) As String
@@ -101,7 +101,7 @@ ErrorHandler:
     Private Function GetPhotoPortion(ByVal myVCardFilePath As String) As String
         On Error GoTo ErrorHandler
 
-        Dim myFileInfo As StreamReader
+        Dim myReader As StreamReader
         Dim myLine As String
         Dim myPhotoPortion As String
         Dim PhotoFound As Boolean
@@ -109,12 +109,12 @@ ErrorHandler:
         myPhotoPortion = ("")
 
         If My.Computer.FileSystem.FileExists(myVCardFilePath) Then
-            myFileInfo = New IO.StreamReader(myVCardFilePath)
+            myReader = New IO.StreamReader(myVCardFilePath)
 
             PhotoFound = False
 
-            Do While Not myFileInfo.EndOfStream
-                myLine = myFileInfo.ReadLine
+            Do While Not myReader.EndOfStream
+                myLine = myReader.ReadLine
 
                 ' A PHOTO line starts the block, and any later PHOTO line replaces what was
                 ' gathered so far.
@@ -136,9 +136,9 @@ ErrorHandler:
 
             Loop
 
-            myFileInfo.Close()
-            myFileInfo.Dispose()
-            myFileInfo = Nothing
+            myReader.Close()
+            myReader.Dispose()
+            myReader = Nothing
 
             ' A block that does not decode yields an empty string, so no PHOTO line is written.
             If ValidateImage(myPhotoPortion) = False Then
@@ -151,9 +151,9 @@ ErrorHandler:
 
 ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "VCardConverter.GetPhotoPortion")
-        If Not myFileInfo Is Nothing Then
-            myFileInfo.Close()
-            myFileInfo = Nothing
+        If Not myReader Is Nothing Then
+            myReader.Close()
+            myReader = Nothing
         End If
 
     End Function

@@ -269,7 +269,6 @@ HandleError:
     Private Sub ImportPhoto(ByRef myFile As System.IO.StreamReader, ByRef strLine As String, ByRef oContact As Object)
         On Error GoTo HandleError
 
-        Dim inDroid As String
         Dim strPicData As String
         Dim strFileName As String
         Dim strNext As String
@@ -511,9 +510,8 @@ HandleError:
                 ptr += 1
             End If
         End While
-        ' ASCIIEncoding.UTF8 is the shared Encoding.UTF8, so the bytes are read as UTF-8: "=C3=A9"
-        ' becomes one "é".
-        s = System.Text.ASCIIEncoding.UTF8.GetString(ary.ToArray())
+        ' The bytes are read as UTF-8: "=C3=A9" becomes one "é".
+        s = System.Text.Encoding.UTF8.GetString(ary.ToArray())
         Return s
     End Function
 End Class
